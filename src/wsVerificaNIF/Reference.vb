@@ -153,4 +153,86 @@ Namespace wsVerificaNIF
         End Property
     End Class
     
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www2.agenciatributaria.gob.es/static_files/common/internet/dep/aplicaciones/es/a"& _ 
+        "eat/burt/jdit/ws/VNifV2Ent.xsd")>  _
+    Partial Public Class VNifV2EntContribuyente
+        
+        Private nifField As String
+        
+        Private nombreField As String
+        
+        '''<remarks/>
+        Public Property Nif() As String
+            Get
+                Return Me.nifField
+            End Get
+            Set
+                Me.nifField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property Nombre() As String
+            Get
+                Return Me.nombreField
+            End Get
+            Set
+                Me.nombreField = value
+            End Set
+        End Property
+        
+    End Class
+    
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www2.agenciatributaria.gob.es/static_files/common/internet/dep/aplicaciones/es/a"& _ 
+        "eat/burt/jdit/ws/VNifV2Sal.xsd")>  _
+    Partial Public Class VNifV2SalContribuyente
+        
+        Private nifField As String
+        
+        Private nombreField As String
+        
+        Private resultadoField As String
+        
+        '''<remarks/>
+        Public Property Nif() As String
+            Get
+                Return Me.nifField
+            End Get
+            Set
+                Me.nifField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property Nombre() As String
+            Get
+                Return Me.nombreField
+            End Get
+            Set
+                Me.nombreField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property Resultado() As String
+            Get
+                Return Me.resultadoField
+            End Get
+            Set
+                Me.resultadoField = value
+            End Set
+        End Property
+        
+    End Class
+    
 End Namespace
