@@ -1,0 +1,27 @@
+Imports Xunit
+
+''' <summary>Principal.Main rejects a start without a usable action with exit -9.</summary>
+Public Class ArranqueTests
+
+    <Fact>
+    Public Sub SinAccionTerminaConMenos9YLoAnota()
+        Dim e As New Ejecucion
+        Assert.Equal(-9, e.Ejecutar())
+        Assert.Contains("Arranque fallido. Faltan parámetros", e.Log)
+    End Sub
+
+    <Fact>
+    Public Sub AccionDesconocidaTerminaConMenos9()
+        Dim e As New Ejecucion
+        Assert.Equal(-9, e.Ejecutar("NOEXISTE"))
+        Assert.Contains("No se especificó ninguna acción reconocida", e.Log)
+    End Sub
+
+    <Fact>
+    Public Sub AccionConParametrosDeMasOMenosTerminaConMenos9()
+        Dim e As New Ejecucion
+        Assert.Equal(-9, e.Ejecutar("DFREF", "2023", "K7M2P9", "12345678Z"))
+        Assert.Contains("DFRef - Arranque fallido. Parámetros incorrectos", e.Log)
+    End Sub
+
+End Class
