@@ -54,7 +54,7 @@ Public Class Ejecucion
 
     ''' <summary>
     ''' Runs the program and returns its exit code as a signed byte (-3 comes back from Mono as 253).
-    ''' When psVentana is given, waits for a window whose title holds it and types psTeclas there
+    ''' When psTeclas is given, waits for a window whose title holds psVentana and types psTeclas there
     ''' (xdotool key names, separated by spaces).
     ''' </summary>
     Public Function Ejecutar(ByVal psArgumentos As String(), ByVal psVentana As String, ByVal psTeclas As String) As Integer
@@ -69,12 +69,16 @@ Public Class Ejecucion
         oInicio.EnvironmentVariables("HOMEDRIVE") = "C:"
         oInicio.EnvironmentVariables("DISPLAY") = If(Environment.GetEnvironmentVariable("DISPLAY"), ":99")
         Using oProceso As Process = Process.Start(oInicio)
-            If psVentana IsNot Nothing Then
-                Dim sVentana As String = Xdotool("search --sync --onlyvisible --name " & psVentana).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).First()
-                Threading.Thread.Sleep(1000)
-                Xdotool("windowactivate --sync " & sVentana & " key --delay 300 " & psTeclas)
+            If psTeclas IsNot Nothing Then
+                Dim sVentana As String = Xdotool("search --sync --onlyvisible --name " & psVentana).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+                If sVentana IsNot Nothing Then
+                    Threading.Thread.Sleep(1000)
+                    Xdotool("windowfocus " & sVentana & " sleep 0.5 key --delay 300 " & psTeclas)
+                End If
             End If
-            Assert.True(oProceso.WaitForExit(120000), "AEATCom no terminó")
+            Dim bTerminado As Boolean = oProceso.WaitForExit(120000)
+            If Not bTerminado Then oProceso.Kill()
+            Assert.True(bTerminado, "AEATCom no terminó")
             Dim iCodigo As Integer = oProceso.ExitCode And &HFF
             Return If(iCodigo > 127, iCodigo - 256, iCodigo)
         End Using

@@ -304,6 +304,7 @@ Module AEATStub
                     oCabeceras("SIGBLOQUE") = "1"
                 End If
             Case "EnviarDatos"
+                oCabeceras("TOTALT2KO") = "0"
                 If Not bEnvio OrElse oEnvio.Estado <> "INICIALIZADO" Then
                     oCabeceras("CODIGO") = "2"
                     oCabeceras("MENSAJE") = "Envio desconocido o ya cerrado: " & oPeticion("IDENVIO")
