@@ -15,9 +15,14 @@ mkdir -p "$DIR/certs" "$DIR/server-home/.config/.mono/httplistener" "$DIR/client
 cd "$DIR/certs"
 openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -keyout ca.key -out ca.pem -subj "/C=ES/O=AEATStub/CN=AEATStub CA" 2>/dev/null
 
-# $1 name, $2 subject, $3 extensions: a key and a certificate signed by the CA
+# $1 name, $2 subject, $3 extensions: a key and a certificate signed by the CA. Mono loses a
+# private key whose exponent or CRT values are shorter than full length (a leading zero byte),
+# so the key is drawn again until none of them is.
 firmar() {
-  openssl req -newkey rsa:2048 -nodes -keyout "$1.key" -out "$1.csr" -subj "$2" 2>/dev/null
+  until openssl genrsa -out "$1.key" 2048 2>/dev/null &&
+        openssl rsa -in "$1.key" -traditional 2>/dev/null | openssl asn1parse | grep INTEGER |
+        sed -E 's/.*l= *([0-9]+).*/\1/' | tr '\n' ' ' | grep -qE '^1 257 3 256( 12[89]){5} $'; do :; done
+  openssl req -new -key "$1.key" -out "$1.csr" -subj "$2"
   printf '%s\n' "$3" > "$1.ext"
   openssl x509 -req -in "$1.csr" -CA ca.pem -CAkey ca.key -CAcreateserial -days 3650 -extfile "$1.ext" -out "$1.pem" 2>/dev/null
   openssl x509 -in "$1.pem" -outform DER -out "$1.cer"
