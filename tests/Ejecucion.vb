@@ -15,6 +15,8 @@ Public Class Ejecucion
     Public Shared ReadOnly Raiz As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     Public Shared ReadOnly Trabajo As String = If(Environment.GetEnvironmentVariable("AEATCOM_STUB_DIR"), Path.Combine(Raiz, "stubs", ".work"))
 
+    Private Shared ReadOnly Pantalla As String = If(Environment.GetEnvironmentVariable("DISPLAY"), ":99")
+
     Public ReadOnly Carpeta As String
 
     Public Sub New()
@@ -67,7 +69,7 @@ Public Class Ejecucion
         oInicio.EnvironmentVariables("HOME") = Path.Combine(Trabajo, "client-home")
         oInicio.EnvironmentVariables("MONO_IOMAP") = "all"
         oInicio.EnvironmentVariables("HOMEDRIVE") = "C:"
-        oInicio.EnvironmentVariables("DISPLAY") = If(Environment.GetEnvironmentVariable("DISPLAY"), ":99")
+        oInicio.EnvironmentVariables("DISPLAY") = Pantalla
         Using oProceso As Process = Process.Start(oInicio)
             If psTeclas IsNot Nothing Then
                 Dim sVentana As String = Xdotool("search --sync --onlyvisible --name " & psVentana).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
@@ -90,7 +92,7 @@ Public Class Ejecucion
 
     Private Shared Function Xdotool(ByVal psOrden As String) As String
         Dim oInicio As New ProcessStartInfo("timeout", "60 xdotool " & psOrden) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        oInicio.EnvironmentVariables("DISPLAY") = If(Environment.GetEnvironmentVariable("DISPLAY"), ":99")
+        oInicio.EnvironmentVariables("DISPLAY") = Pantalla
         Using oProceso As Process = Process.Start(oInicio)
             Dim sSalida As String = oProceso.StandardOutput.ReadToEnd()
             oProceso.WaitForExit()
