@@ -8,7 +8,6 @@ dotnet build tests/AEATCom.Tests.vbproj -nologo -v q
 export AEATCOM_STUB_DIR="$PWD/stubs/.work"
 stubs/setup.sh "$AEATCOM_STUB_DIR"
 
-pkill -f AEATStub.exe || true
 for i in $(seq 20); do (exec 3<>/dev/tcp/127.0.0.1/443) 2>/dev/null || break; sleep 0.5; done
 HOME="$AEATCOM_STUB_DIR/server-home" mono stubs/AEATStub/bin/Debug/net48/AEATStub.exe stubs/AEATStub/registro.txt \
   > "$AEATCOM_STUB_DIR/stub.log" 2>&1 &
