@@ -1,30 +1,18 @@
 ''' <summary>
-''' Confirmation shown before a single return is filed. The caller sets the properties before
-''' ShowDialog and goes ahead only on DialogResult.OK.
+''' Confirmation shown before a single return is filed: the batch confirmation, which shows the
+''' presenter, with the model and the declarant. The caller sets the properties before ShowDialog
+''' and goes ahead only on DialogResult.OK.
 ''' </summary>
 Public Class ConfirmPresentacion
+    Inherits ConfirmPresentacionLotes
 
     Private msModelo As String
-    Private mbPre As Boolean
-    Private msPresentadorNIF As String
     Private msDeclaranteNIF As String
     Private msDeclaranteNombre As String
 
     Public WriteOnly Property Modelo As String
         Set(value As String)
             msModelo = value
-        End Set
-    End Property
-
-    Public WriteOnly Property Preproduccion As Boolean
-        Set(value As Boolean)
-            mbPre = value
-        End Set
-    End Property
-
-    Public WriteOnly Property PresentadorNIF As String
-        Set(value As String)
-            msPresentadorNIF = value
         End Set
     End Property
 
@@ -40,23 +28,9 @@ Public Class ConfirmPresentacion
         End Set
     End Property
 
-    Private Sub chkConforme_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkConforme.CheckedChanged
-        btnFirmaEnvio.Enabled = chkConforme.Checked
-    End Sub
-
-    Private Sub btnCancelar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancelar.Click
-        Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
-    End Sub
-
-    Private Sub btnFirmaEnvio_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFirmaEnvio.Click
-        Me.DialogResult = System.Windows.Forms.DialogResult.OK
-    End Sub
-
-    Private Sub ConfirmPresentacion_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub ConfirmPresentacionModelo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Me.Text = "Confirmar Presentación"
         lblTituloModelo.Text = "Confirmación PRESENTACIÓN modelo " & msModelo
-        ' Without a valid certificate for the presenter the process ends here with -2.
-        lblPresentador.Text = msPresentadorNIF & " - " & Funciones.ObtenerNombreCertificado(msPresentadorNIF)
         lblDeclarante.Text = "presentará la declaración de " & msDeclaranteNIF & " - " & msDeclaranteNombre
-        lblPreproduccion.Visible = mbPre
     End Sub
 End Class
