@@ -12,6 +12,11 @@ Public Class ModelosTests
         Return e.Fichero("p" & psModelo & ".par", psModelo, "2024", "1T", psFirmante, "87654321X", "MARTINEZ RUIZ ANA", "")
     End Function
 
+    ''' <summary>Files a model 303 for 1T signed by psFirmante; psTeclas answers the confirmation.</summary>
+    Private Shared Function Presentar303(ByVal e As Ejecucion, ByVal psFirmante As String, ByVal psPeriodoFichero As String, ByVal psTeclas As String) As Integer
+        Return e.Ejecutar({"PRE303", "2024", Parametros(e, "303", psFirmante), e.Fichero("m303.mod", Declaracion("303", psPeriodoFichero)), "TEST"}, "Confirmar", psTeclas)
+    End Function
+
     <Theory>
     <InlineData("VAL303", "1T")>
     <InlineData("VAL714", Nothing)>
@@ -45,7 +50,7 @@ Public Class ModelosTests
     <Fact>
     Public Sub PresentarAceptadoGuardaLaRespuestaYElJustificante()
         Dim e As New Ejecucion
-        Assert.Equal(0, e.Ejecutar({"PRE303", "2024", Parametros(e, "303", "12345678Z"), e.Fichero("m303.mod", Declaracion("303", "1T")), "TEST"}, "Confirmar", "space Tab space"))
+        Assert.Equal(0, Presentar303(e, "12345678Z", "1T", "space Tab space"))
         Dim sCampos As String() = e.Leer("m303.out").Split("|"c)
         Assert.Equal(6, sCampos.Length)
         Assert.Equal("https://prewww2.aeat.es/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.VisualizaSc?COMPLETA=SI&ORIGEN=E&CSV=" & sCampos(0), sCampos(5))
@@ -57,21 +62,21 @@ Public Class ModelosTests
     <Fact>
     Public Sub PresentarCanceladoTerminaConMenos3()
         Dim e As New Ejecucion
-        Assert.Equal(-3, e.Ejecutar({"PRE303", "2024", Parametros(e, "303", "12345678Z"), e.Fichero("m303.mod", Declaracion("303", "1T")), "TEST"}, "Confirmar", "Tab space"))
+        Assert.Equal(-3, Presentar303(e, "12345678Z", "1T", "Tab space"))
         Assert.False(e.Existe("m303.out"))
     End Sub
 
     <Fact>
     Public Sub PresentarSinCertificadoDelFirmanteTerminaConMenos2()
         Dim e As New Ejecucion
-        Assert.Equal(-2, e.Ejecutar("PRE303", "2024", Parametros(e, "303", "11111111H"), e.Fichero("m303.mod", Declaracion("303", "1T")), "TEST"))
+        Assert.Equal(-2, Presentar303(e, "11111111H", "1T", Nothing))
         Assert.False(e.Existe("m303.out"))
     End Sub
 
     <Fact>
     Public Sub PresentarUnFicheroErroneoGuardaLosErrores()
         Dim e As New Ejecucion
-        Assert.Equal(-1, e.Ejecutar({"PRE303", "2024", Parametros(e, "303", "12345678Z"), e.Fichero("m303.mod", Declaracion("303", "2T")), "TEST"}, "Confirmar", "space Tab space"))
+        Assert.Equal(-1, Presentar303(e, "12345678Z", "2T", "space Tab space"))
         Assert.Contains("Error: El fichero no corresponde al modelo 303, ejercicio 2024 y periodo 1T", e.Leer("m303.txt"))
         Assert.False(e.Existe("m303.out"))
     End Sub
