@@ -24,7 +24,12 @@ Module Principal
         ' unchanged.
         Select Case argumentos(1).ToUpper
             Case "VNIF"
-                VerificaNIF.Verificar(argumentos(2))
+                If argumentos.GetLength(0) = 3 Then
+                    VerificaNIF.Verificar(argumentos(2))
+                Else
+                    EscribirLog("VNIF - Arranque fallido. Parámetros incorrectos")
+                    Environment.Exit(-9)
+                End If
             Case "DFREF"
                 ' 8 elements means six arguments after the action code.
                 If argumentos.GetLength(0) = 8 Then
@@ -51,14 +56,12 @@ Module Principal
                     Environment.Exit(-9)
                 End If
             Case "VALINF"
-                ' This runs before the count and year check, so the validation error files are
-                ' deleted even when the call is then rejected. With fewer than two arguments after
-                ' the action code, argumentos(3) throws before any check.
-                BorrarFicherosErrorValidacion(argumentos(3))
-                ' And evaluates both operands, and argumentos(2) is converted to a number for the
-                ' comparison, so a non-numeric year throws InvalidCastException instead of
-                ' reaching the Else branch with exit code -9.
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                ' The validation error files are deleted only once the count and year are
+                ' accepted. AndAlso reads the year only when the count is right; argumentos(2) is
+                ' converted to a number for the comparison, so a non-numeric year throws
+                ' InvalidCastException instead of reaching the Else branch with exit code -9.
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(3))
                     Informativas.Validar(argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VALINF - Arranque fallido. Parámetros incorrectos")
@@ -74,8 +77,8 @@ Module Principal
                     Environment.Exit(-9)
                 End If
             Case "VAL714"
-                BorrarFicherosErrorValidacion(argumentos(3))
-                If argumentos.GetLength(0) = 5 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 5 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(3))
                     ' For models 714, 100 and 200 the period is fixed to "0A" and the caller gives
                     ' year, path and one more value. Example: 5 elements are the executable,
                     ' "VAL714", year, path and that value.
@@ -85,7 +88,7 @@ Module Principal
                     Environment.Exit(-9)
                 End If
             Case "PRE714"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     ' Every PRExxx case makes this same call, and neither the action code nor the
                     ' model number is passed on. With equal arguments, PRE714, PRE100 and PRE303
                     ' behave identically here.
@@ -95,23 +98,23 @@ Module Principal
                     Environment.Exit(-9)
                 End If
             Case "VAL100"
-                BorrarFicherosErrorValidacion(argumentos(3))
-                If argumentos.GetLength(0) = 5 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 5 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(3))
                     Modelos2021.Validar(100, argumentos(2), "0A", argumentos(3), argumentos(4))
                 Else
                     EscribirLog("VAL100 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE100"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE100 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL111"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     ' For periodic models the period comes from the caller and the path moves to
                     ' argumentos(4). Example: 6 elements are the executable, "VAL111", year,
                     ' period, path and one more value.
@@ -121,7 +124,7 @@ Module Principal
                     Environment.Exit(-9)
                 End If
             Case "PRE111"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE111 - Arranque fallido. Parámetros incorrectos")
@@ -129,60 +132,60 @@ Module Principal
                 End If
 
             Case "VAL115"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(115, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL115 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE115"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE115 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL123"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(123, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL123 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE123"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE123 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL130"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(130, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL130 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE130"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE130 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL131"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(131, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL131 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE131"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE131 - Arranque fallido. Parámetros incorrectos")
@@ -190,123 +193,121 @@ Module Principal
                 End If
             Case "VAL200"
                 ' This path comes from argumentos(3), matching VAL714 and VAL100 rather than the
-                ' other periodic models.
-                BorrarFicherosErrorValidacion(argumentos(3))
-                ' VAL200 requires 6 elements, one more than VAL714 and VAL100, while passing the
-                ' same three values.
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                ' other periodic models, with the same 5 elements.
+                If argumentos.GetLength(0) = 5 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(3))
                     Modelos2021.Validar(200, argumentos(2), "0A", argumentos(3), argumentos(4))
                 Else
                     EscribirLog("VAL200 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE200"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE200 - Arranque fallido. Demasiados parámetros")
                     Environment.Exit(-9)
                 End If
             Case "VAL303"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(303, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL303 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE303"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE303 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL308"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(308, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL308 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE308"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE308 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL309"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(309, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL309 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE309"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE309 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL216"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(216, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL216 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE216"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE216 - Arranque fallido. Parámetros incorrectoss")
                     Environment.Exit(-9)
                 End If
             Case "VAL322"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(322, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL322 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE322"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE322 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL353"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(353, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL353 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE353"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE353 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "VAL390"
-                BorrarFicherosErrorValidacion(argumentos(4))
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
+                    BorrarFicherosErrorValidacion(argumentos(4))
                     Modelos2021.Validar(390, argumentos(2), argumentos(3), argumentos(4), argumentos(5))
                 Else
                     EscribirLog("VAL390 - Arranque fallido. Parámetros incorrectos")
                     Environment.Exit(-9)
                 End If
             Case "PRE390"
-                If argumentos.GetLength(0) = 6 And argumentos(2) >= 2021 Then
+                If argumentos.GetLength(0) = 6 AndAlso argumentos(2) >= 2021 Then
                     Modelos2021.Presentar(argumentos(2), argumentos(3), argumentos(4), argumentos(5), "")
                 Else
                     EscribirLog("PRE390 - Arranque fallido. Demasiados parámetros")
@@ -328,11 +329,12 @@ Module Principal
                 If argumentos.GetLength(0) = 8 Then
                     Try
                         ' Boolean.Parse accepts only "True" or "False", in any case, and throws
-                        ' FormatException otherwise. The exception is only logged, so the process
-                        ' still ends with exit code 0.
+                        ' FormatException otherwise. The exception is logged and the start is
+                        ' rejected with exit code -9.
                         Modelo100.RatificacionDomicilio(argumentos(2), argumentos(3), argumentos(4), argumentos(5), argumentos(6), Boolean.Parse(argumentos(7)))
                     Catch ex As Exception
                         EscribirLog(ex.ToString)
+                        Environment.Exit(-9)
                     End Try
 
                 Else
@@ -346,9 +348,8 @@ Module Principal
 
         End Select
 
-        ' Every action that returns normally ends with 0, including RATDOM after a logged
-        ' exception. Only RATDOM catches exceptions in Main, so an exception from any other call
-        ' ends the process before this line.
+        ' Every action that returns normally ends with 0. Only RATDOM catches exceptions in Main,
+        ' so an exception from any other call ends the process before this line.
         Environment.Exit(0)
     End Sub
 

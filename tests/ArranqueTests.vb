@@ -24,4 +24,15 @@ Public Class ArranqueTests
         Assert.Contains("DFRef - Arranque fallido. Parámetros incorrectos", e.Log)
     End Sub
 
+    <Fact>
+    Public Sub AccionSinTodosSusArgumentosTerminaConMenos9SinBorrarNada()
+        Dim e As New Ejecucion
+        Assert.Equal(-9, e.Ejecutar("VNIF"))
+        Assert.Contains("VNIF - Arranque fallido", e.Log)
+        Assert.Equal(-9, e.Ejecutar("PRE303"))
+        e.Fichero("m.txt", "errores de la validación anterior")
+        Assert.Equal(-9, e.Ejecutar("VAL303", "2024", "1T", IO.Path.Combine(e.Carpeta, "m.mod")))
+        Assert.True(e.Existe("m.txt"))
+    End Sub
+
 End Class

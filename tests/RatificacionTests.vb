@@ -64,9 +64,9 @@ Public Class RatificacionTests
     End Sub
 
     <Fact>
-    Public Sub AvisoQueNoEsBooleanoSoloQuedaEnElLog()
+    Public Sub AvisoQueNoEsBooleanoTerminaConMenos9()
         Dim e As New Ejecucion
-        Assert.Equal(0, e.Ejecutar("RATDOM", "2024", "12345678Z", "87654321X", "MARTINEZ RUIZ ANA", "TEST", "S"))
+        Assert.Equal(-9, e.Ejecutar("RATDOM", "2024", "12345678Z", "87654321X", "MARTINEZ RUIZ ANA", "TEST", "S"))
         Assert.Contains("System.FormatException", e.Log)
     End Sub
 
