@@ -114,11 +114,11 @@ Public Class RemotePost
             End If
         Next
 
-        ' HasKeys is False when no cookie was added, so no Cookie header is sent. Each pair
-        ' becomes its own Cookie header entry.
+        ' HasKeys is False when no cookie was added, so no Cookie header is sent. The pairs go
+        ' in one Cookie header, separated by "; ".
         If (Cookies.HasKeys) Then
             For i As Integer = 0 To Cookies.Count - 1
-                myWebClient.Headers.Add("Cookie", Cookies.Keys(i) & "=" & Cookies(i))
+                myWebClient.Headers("Cookie") = If(i = 0, "", myWebClient.Headers("Cookie") & "; ") & Cookies.Keys(i) & "=" & Cookies(i)
             Next
         End If
 
@@ -178,9 +178,9 @@ Public Class RemotePost
         Select Case myWebClient.ResponseHeaders("Content-Type")
             ' Debemos controlar si viene JSON
 
-            Case "text/xml;charset=ISO-8859-1", "text/xml; charset=iso-8859-15", "text/html", "text/html; charset=iso-8859-15", "text/xml; charset=ISO-8859-1", "text/xml; charset=UTF-8", "text/html; charset=ISO-8859-15"
+            Case "text/xml;charset=ISO-8859-1", "text/xml; charset=iso-8859-15", "text/html", "text/html; charset=iso-8859-15", "text/xml; charset=ISO-8859-1", "text/html; charset=ISO-8859-15"
                 msRespuestaPostString = Encoding.GetEncoding("iso-8859-15").GetString(responseb)
-            Case "text/json; charset=UTF-8"
+            Case "text/json; charset=UTF-8", "text/xml; charset=UTF-8"
                 msRespuestaPostString = Encoding.UTF8.GetString(responseb)
         End Select
 
@@ -497,9 +497,9 @@ Public Class RemotePost
         myWebClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
         Dim responseStr = ""
         Try
-            ' UploadValues form-encodes Inputs itself and uses Method rather than a fixed
-            ' POST.
-            responseb = myWebClient.UploadValues(Url, Method, Inputs)
+            ' Inputs are sent as they are, since AddParamEncoded has already form-encoded them,
+            ' with Method rather than a fixed POST.
+            responseb = myWebClient.UploadData(Url, Method, Encoding.GetEncoding("iso-8859-15").GetBytes(String.Join("&", Inputs.AllKeys.Select(Function(k) k & "=" & Inputs(k)))))
             myWebClient.Dispose()
             responseStr = Encoding.GetEncoding("iso-8859-15").GetString(responseb)
         Catch exc As Exception

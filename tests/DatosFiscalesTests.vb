@@ -32,7 +32,7 @@ Public Class DatosFiscalesTests
     <Fact>
     Public Sub PorCertificado2014GuardaElContenidoDeFIC()
         Dim e As New Ejecucion
-        Assert.Equal(0, e.Ejecutar("DFCERT", "2014", "87654321X", "87654321X", "MARTINEZ", e.Carpeta))
+        Assert.Equal(0, e.Ejecutar("DFCERT", "2014", "87654321X", "87654321X", "MARTINEZ RUIZ", e.Carpeta))
         Dim sDatos As String = e.Leer("87654321X.dfp")
         Assert.StartsWith("0DDFF201487654321X", sDatos)
         Assert.DoesNotContain("FIC>", sDatos)

@@ -230,7 +230,7 @@ Module AEATStub
 
     Private Sub DescargarPorSesion(ByVal ctx As HttpListenerContext, ByVal oForm As Specialized.NameValueCollection, ByVal piEjercicio As Integer)
         Dim oCookies As New Dictionary(Of String, String)
-        For Each sCookie As String In If(ctx.Request.Headers("Cookie"), "").Split(","c, ";"c)
+        For Each sCookie As String In If(ctx.Request.Headers("Cookie"), "").Split(";"c)
             Dim iIgual As Integer = sCookie.IndexOf("="c)
             If iIgual > 0 Then oCookies(sCookie.Substring(0, iIgual).Trim()) = sCookie.Substring(iIgual + 1).Trim()
         Next
@@ -256,6 +256,8 @@ Module AEATStub
         Dim lContribuyente As String() = Buscar(oForm("NIF"))
         If lContribuyente Is Nothing Then
             Responder(ctx, "text/html; charset=ISO-8859-1", "<html><body><E01>No constan datos fiscales " & oForm("EJF") & " para el NIF " & oForm("NIF") & "</E01></body></html>")
+        ElseIf Not lContribuyente(1).StartsWith(If(oForm("APE"), "").Trim(), StringComparison.OrdinalIgnoreCase) Then
+            Responder(ctx, "text/html; charset=ISO-8859-1", "<html><body><E01>Los apellidos " & oForm("APE") & " no corresponden al NIF " & oForm("NIF") & "</E01></body></html>")
         Else
             Responder(ctx, "text/html; charset=ISO-8859-1", "<html><body><FIC>" & DatosFiscales("0DDFF", CInt(oForm("EJF")), lContribuyente) & "</FIC></body></html>")
         End If
@@ -275,7 +277,10 @@ Module AEATStub
                 If sError <> "" Then lErrores.Add("Registro " & (i + 1) & ": " & sError)
             Next
         End If
-        If lErrores.Count > 0 Then
+        If lErrores.Count > 0 AndAlso lErrores(0).StartsWith("Registro 1:") Then
+            ' A wrong declarant record rejects the whole file, its errors numbered E00, E01...
+            Responder(ctx, "text/html; charset=ISO-8859-1", "<html><body>" & String.Concat(lErrores.Select(Function(s, i) "<E" & i.ToString("00") & ">" & s & "</E" & i.ToString("00") & ">")) & "</body></html>")
+        ElseIf lErrores.Count > 0 Then
             Responder(ctx, "text/html; charset=ISO-8859-1", "<html><body><errores>" & String.Join(vbCrLf, lErrores) & "</errores></body></html>")
         Else
             Responder(ctx, "application/pdf", Pdf("Validacion modelo " & sModelo & " ejercicio " & sEjercicio, "Declarante: " & sDeclarante,
