@@ -49,11 +49,14 @@ Public Class ConfirmPresentacionLotes
         certificadoValido = coleccionCertificados.Item(0)
 
         Dim iP, iP2 As Integer
-        ' Takes the text between "O=" and the next comma, e.g. "CN=X, O=Example Org, C=ES" gives
-        ' "Example Org".
-        iP = certificadoValido.Subject.IndexOf("O=") + 2
-        iP2 = certificadoValido.Subject.IndexOf(",", iP)
-        Return certificadoValido.Subject.Substring(iP, iP2 - iP)
+        ' Takes the O= value from the subject read one part a line and unquoted, e.g.
+        ' "CN=X, O=Example Org, C=ES" gives "Example Org" and O="Example, SL" gives "Example, SL".
+        ' Without O= the holder's common name is shown.
+        Dim sSujeto As String = vbLf & certificadoValido.SubjectName.Decode(X500DistinguishedNameFlags.UseNewLines Or X500DistinguishedNameFlags.DoNotUseQuotes).Replace(vbCr, "") & vbLf
+        If sSujeto.IndexOf(vbLf & "O=") = -1 Then Return certificadoValido.GetNameInfo(X509NameType.SimpleName, False)
+        iP = sSujeto.IndexOf(vbLf & "O=") + 3
+        iP2 = sSujeto.IndexOf(vbLf, iP)
+        Return sSujeto.Substring(iP, iP2 - iP)
     End Function
 
     ''' <summary>

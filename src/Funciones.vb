@@ -82,8 +82,9 @@ Module Funciones
             ' Si la cadena <E00> aparece más de una vez habrá varios errores , si aparece una ver es un error unico y el texto de devolucion es distinto
             For iContador As Integer = 0 To piLimiteError
                 ' Tag names are padded to two digits: iContador 7 gives "<E07>", whose 5
-                ' characters are skipped below.
+                ' characters are skipped below. The list ends at the first missing number.
                 iPosIni = psHtmlToParse.IndexOf("<E" & Format(iContador, "00") & ">")
+                If iPosIni = -1 Then Exit For
                 sContenido = psHtmlToParse.Substring(iPosIni + 5)
                 iPosFin = sContenido.IndexOf("</E" & Format(iContador, "00") & ">")
                 ErrorParseado = ErrorParseado & sContenido.Substring(0, iPosFin) & vbCrLf
@@ -91,6 +92,7 @@ Module Funciones
         ElseIf psHtmlToParse.IndexOf("var E00=" & Chr(34)) > 1 Then
             For iContador As Integer = 0 To piLimiteError
                 iPosIni = psHtmlToParse.IndexOf("var E" & Format(iContador, "00") & "=" & Chr(34))
+                If iPosIni = -1 Then Exit For
                 ' 9 is the length of var E00=" including the quote. The value ends at the next
                 ' quote followed by a semicolon.
                 sContenido = psHtmlToParse.Substring(iPosIni + 9)
@@ -149,6 +151,7 @@ Module Funciones
         Else
             ErrorParseado = "ERROR#"
             For iContador As Integer = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(iContador, "00") & ">") = -1 Then Exit For
                 iPosIni = psHtmlToParse.IndexOf("<E" & Format(iContador, "00") & ">") + 5
                 sContenido = psHtmlToParse.Substring(iPosIni)
                 iPosFin = sContenido.IndexOf("</" & "E" & Format(iContador, "00") & ">")
@@ -235,11 +238,14 @@ Module Funciones
         End If
         EscribirLog("Certificado encontrado: " + collection(0).Subject)
         Dim ElCertificado As X509Certificate2 = collection.Item(0)
-        ' Returns the value of O= up to the next comma; the 2 skips "O=". For example, subject
-        ' "CN=X, O=Nombre SL, C=ES" gives "Nombre SL".
-        Dim iPosIni As Integer = ElCertificado.Subject.IndexOf("O=") + 2
-        Dim iPosFin As Integer = ElCertificado.Subject.IndexOf(",", iPosIni)
-        Dim Valor As String = ElCertificado.Subject.Substring(iPosIni, iPosFin - (iPosIni))
+        ' Returns the value of O= from the subject read one part a line and unquoted; the 3 skips
+        ' the line break and "O=". For example, subject "CN=X, O=Nombre SL, C=ES" gives
+        ' "Nombre SL" and O="Nombre, SL" gives "Nombre, SL". Without O= it is the common name.
+        Dim sSujeto As String = vbLf & ElCertificado.SubjectName.Decode(X500DistinguishedNameFlags.UseNewLines Or X500DistinguishedNameFlags.DoNotUseQuotes).Replace(vbCr, "") & vbLf
+        If sSujeto.IndexOf(vbLf & "O=") = -1 Then Return ElCertificado.GetNameInfo(X509NameType.SimpleName, False)
+        Dim iPosIni As Integer = sSujeto.IndexOf(vbLf & "O=") + 3
+        Dim iPosFin As Integer = sSujeto.IndexOf(vbLf, iPosIni)
+        Dim Valor As String = sSujeto.Substring(iPosIni, iPosFin - (iPosIni))
         Return Valor
     End Function
 

@@ -263,8 +263,10 @@ Module Informativas
             Next
         Else
             lsRes = "ERROR#"
-            ' Each of the tags E00 to E99 is read in turn. The +5 also fits "<E00>".
+            ' The tags from E00 up to the first missing number, at most E99, are read in turn. The
+            ' +5 also fits "<E00>".
             For i = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") = -1 Then Exit For
                 lPos = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 lsCadena = psHtmlToParse.Substring(lPos)
                 lPosFinal = lsCadena.IndexOf("</E" & Format(i, "00") & ">")
@@ -336,7 +338,8 @@ Module Informativas
         lClient.Headers.Set("IDIOMA", "ES")
 
         ' The first line goes to InicializarEnvio and the rest count as data in blocks of 40000
-        ' lines. For example, 40001 lines give 1 and 80001 lines give 2.
+        ' lines, the last one possibly short. For example, 40001 lines give 1, 40002 and 80001
+        ' lines give 2.
         Dim lPartes As Double = (File.ReadAllLines(psFicheroValidar).Length - 1) / 40000
 
         ' A single line gives 0 blocks. Any ratio above 0 and up to 1 is sent as 1.
@@ -346,7 +349,7 @@ Module Informativas
             Case Is <= 1
                 lClient.Headers.Set("NUMBLOQUES", "1")
             Case Else
-                lClient.Headers.Set("NUMBLOQUES", Short.Parse(lPartes).ToString)
+                lClient.Headers.Set("NUMBLOQUES", Short.Parse(Math.Ceiling(lPartes)).ToString)
         End Select
 
         lClient.Headers.Set("CODIFICACION", "ISO8859-1")
@@ -399,11 +402,13 @@ Module Informativas
         lClient.Headers.Set("NUMBLOQUE", lsSigBloque)
         lClient.Headers.Set("CODIFICACION", "ISO8859-1")
 
-        ' The remaining lines are joined with no separator and sent in one request.
-        lsSubirFichero = ""
+        ' The remaining lines are joined with no separator and sent in one request. A
+        ' StringBuilder keeps this linear for files of tens of thousands of lines.
+        Dim sbSubirFichero As New StringBuilder
         While Not lStream.EndOfStream
-            lsSubirFichero = lsSubirFichero + lStream.ReadLine()
+            sbSubirFichero.Append(lStream.ReadLine())
         End While
+        lsSubirFichero = sbSubirFichero.ToString
 
         If psServidores = "TEST" Then
             lsEndpoint = "https://prewww1.aeat.es/wlpl/OVPT-NTGV/EnviarDatos"
@@ -420,7 +425,7 @@ Module Informativas
         Dim lsAviso As String = lClient.ResponseHeaders.Item("AVISOS")
         ' A FINALIZADO or PRESENTADO state with rejected records (TOTALT2KO above zero) saves the
         ' error list and stops the filing.
-        If (lsStatus = "FINALIZADO" Or lsStatus = "PRESENTADO") And Integer.Parse(lsTotalT2k0) > 0 Then
+        If (lsStatus = "FINALIZADO" Or lsStatus = "PRESENTADO") AndAlso Integer.Parse(lsTotalT2k0) > 0 Then
             lClient.Headers.Clear()
             lClient.Headers.Set("IDENVIO", lsIdEnvio)
             lClient.Headers.Set("CODIFICACION", "ISO8859-1")
@@ -522,6 +527,7 @@ Module Informativas
                 Dim lsCsv As String = lClient.ResponseHeaders.Item("CSV")
                 Dim lsExp As String = lClient.ResponseHeaders.Item("EXPEDIENTE")
                 Dim lsNumReg As String = lClient.ResponseHeaders.Item("NUMEROREGISTROS")
+                lStream.Close()
                 lClient.Dispose()
                 'Descargamos el resumen PDF
                 Dim postpdf As RemotePost = New RemotePost
@@ -555,6 +561,8 @@ Module Informativas
             End Try
         Else
             EscribirLog("Proceso de Firma y Envio cancelado a petición del usuario.")
+            lStream.Close()
+            lClient.Dispose()
             ' A cancel only ends the process when no certificate serial was given.
             If psSerieCert = "" Then Environment.Exit(-3)
         End If

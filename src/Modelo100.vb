@@ -29,6 +29,7 @@ Module Modelo100
         Else
             lsRes = "ERROR$"
             For i = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") = -1 Then Exit For
                 lPos = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 lsCadena = psHtmlToParse.Substring(lPos)
                 lPosFinal = lsCadena.IndexOf("</E" & Format(i, "00") & ">")

@@ -33,6 +33,9 @@ Module Modelo111
                 Case "PDF" 'Ha ido bien
                     GuardaFicheroPDF(poPostServer.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0) 'OK
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -67,6 +70,9 @@ Module Modelo111
                 Case "PDF" 'Ha ido bien
                     GuardaFicheroPDF(poPostServer.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0) 'OK
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -247,6 +253,7 @@ Module Modelo111
         Else
             ErrorParseado = "ERROR$"
             For iContador As Integer = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(iContador, "00") & ">") = -1 Then Exit For
                 iPosIni = psHtmlToParse.IndexOf("<E" & Format(iContador, "00") & ">") + 5
                 sContenido = psHtmlToParse.Substring(iPosIni)
                 iPosFin = sContenido.IndexOf("</" & "E" & Format(iContador, "00") & ">")

@@ -58,6 +58,9 @@ Module Modelo115
                 Case "PDF"
                     GuardaFicheroPDF(oEnviar.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     System.Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception

@@ -41,7 +41,7 @@ Module Modelo123
         Try
             oService.Post()
             ' An HTML reply carries validation errors and a PDF reply means the file passed. Any
-            ' other type returns without exiting.
+            ' other type is logged and exits with -1.
             Select Case oService.TipoDevuelto
                 Case "HTML"
                     Funciones.GuardaFicheroError(Funciones.ParseErroresValidacionGenerico(oService.RespuestaPostString, 99), Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
@@ -49,6 +49,9 @@ Module Modelo123
                 Case "PDF"
                     Funciones.GuardaFicheroPDF(oService.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)

@@ -41,8 +41,7 @@ Module Modelo130
         Try
             oEnviar.Post()
 
-            ' A returned type other than HTML or PDF matches no case, so the sub returns without
-            ' ending the process.
+            ' A returned type other than HTML or PDF is logged and exits with -1.
             Select Case oEnviar.TipoDevuelto
                 Case "HTML"
                     GuardaFicheroError(ParseErroresValidacionGenerico(oEnviar.RespuestaPostString, 99), System.IO.Path.GetDirectoryName(psFicheroValidar), System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
@@ -50,6 +49,9 @@ Module Modelo130
                 Case "PDF"
                     GuardaFicheroPDF(oEnviar.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     System.Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception
@@ -98,6 +100,9 @@ Module Modelo130
                 Case "PDF"
                     GuardaFicheroPDF(oEnviar.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     System.Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception

@@ -52,6 +52,9 @@ Module Modelo131
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), _
                                      "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -103,6 +106,9 @@ Module Modelo131
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), _
                                      "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)

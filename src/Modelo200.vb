@@ -111,8 +111,8 @@ Module Modelo200
             ' Si se produce algun error catastrofico 
             Select Case oRemotePost.TipoDevuelto
                 ' The exit code is -1 even though the error report was saved, and 0 only after the
-                ' VAL_ PDF is saved. A response that is neither HTML nor PDF returns without
-                ' exiting.
+                ' VAL_ PDF is saved. A response that is neither HTML nor PDF is logged and
+                ' exits with -1.
                 Case "HTML"
                     GuardaFicheroError(ParseErroresValidacionGenerico(oRemotePost.RespuestaPostString, 99), _
                                        System.IO.Path.GetDirectoryName(psFicheroValidar), _
@@ -123,6 +123,9 @@ Module Modelo200
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), _
                                      "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -167,6 +170,9 @@ Module Modelo200
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, System.IO.Path.GetDirectoryName(psFicheroValidar), _
                                      "VAL_" & System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)

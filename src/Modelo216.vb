@@ -35,7 +35,7 @@ Module Modelo216
         Try
             rq.Post()
 
-            ' Any other response type matches neither case, and the sub returns normally.
+            ' Any other response type is logged and exits with -1.
             Select Case rq.TipoDevuelto
                 Case "HTML"
                     GuardaFicheroError(ParseErroresValidacionGenerico(rq.RespuestaPostString, 99), Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
@@ -46,6 +46,9 @@ Module Modelo216
                     ' its receipt.
                     GuardaFicheroPDF(rq.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString())

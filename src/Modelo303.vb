@@ -53,7 +53,7 @@ Module Modelo303
 
             cRP.Post()
             ' An HTML reply carries validation errors and a PDF reply means the return passed. Any
-            ' other reply type leaves the Select without an exit, and the sub just returns.
+            ' other reply type is logged and exits with -1.
             Select Case cRP.TipoDevuelto
                 Case "HTML"
                     ' The error report takes the input file's folder and base name, so
@@ -65,6 +65,9 @@ Module Modelo303
                     ' submission writes to the same folder.
                     Funciones.GuardaFicheroPDF(cRP.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    Funciones.EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception
@@ -112,6 +115,9 @@ Module Modelo303
                 Case "PDF"
                     Funciones.GuardaFicheroPDF(cRP.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    Funciones.EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception

@@ -2,7 +2,7 @@ Module Modelo308
 
     ''' <summary>
     ''' Every handled outcome ends the process: 0 after saving the receipt PDF, -1 on a read failure
-    ''' or an HTML reply. Any other reply type returns without writing anything.
+    ''' or an HTML reply, or any other reply type, which writes nothing.
     ''' </summary>
     Public Sub Validar(ByVal psAnoFiscal As Integer, ByVal psFicheroValidar As String, ByVal pbValida As Boolean)
         Dim rpRemotePost As RemotePost
@@ -48,6 +48,9 @@ Module Modelo308
                     GuardaFicheroPDF(rpRemotePost.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
 
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)

@@ -2,7 +2,7 @@ Module Modelo309
 
     ''' <summary>
     ''' Every handled outcome ends the process: 0 after saving the receipt PDF, -1 on a read failure
-    ''' or an HTML reply. A reply that is neither HTML nor PDF returns without writing anything.
+    ''' or an HTML reply, or a reply that is neither HTML nor PDF, which writes nothing.
     ''' </summary>
     Public Sub Validar(ByVal psAnoFiscal As Integer, ByVal psFicheroValidar As String, ByVal pbValida As Boolean)
         Dim rpRemotePost As RemotePost
@@ -49,6 +49,9 @@ Module Modelo309
                     GuardaFicheroPDF(rpRemotePost.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
 
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)

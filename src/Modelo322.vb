@@ -11,7 +11,7 @@ Module Modelo322
 
     ''' <summary>
     ''' Exits with 0 when the service returns a PDF. It exits with -1 on a read failure, a network
-    ''' failure or an HTML error page. Any other response type returns without exiting.
+    ''' failure, an HTML error page or any other response type.
     ''' </summary>
     Public Sub Validar(ByVal psAnoFiscal As Integer, ByVal psFicheroValidar As String, ByVal pbValida As Boolean)
 
@@ -52,6 +52,9 @@ Module Modelo322
                     ' The VAL_ prefix keeps the validation PDF apart from the PRE_ filing receipt.
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, GetDirectoryName(psFicheroValidar), "VAL_" & GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception

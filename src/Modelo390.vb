@@ -51,7 +51,7 @@ Module Modelo390
 
             cRP.Post()
             ' HTML means validation errors and PDF means the return passed. Any other reply type
-            ' returns without an exit code.
+            ' is logged and exits with -1.
             Select Case cRP.TipoDevuelto
                 Case "HTML"
                     Funciones.GuardaFicheroError(Funciones.ParseErroresValidacionGenerico(cRP.RespuestaPostString, 99), Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
@@ -59,6 +59,9 @@ Module Modelo390
                 Case "PDF"
                     Funciones.GuardaFicheroPDF(cRP.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    Funciones.EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception
@@ -100,6 +103,9 @@ Module Modelo390
                 Case "PDF"
                     Funciones.GuardaFicheroPDF(cRP.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "VAL_" & Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    Funciones.EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
 
         Catch ex As Exception
@@ -184,10 +190,10 @@ Module Modelo390
                     jw.WritePropertyName("EJERCICIO")
                     jw.WriteValue(psAnoFiscal.ToString)
                     jw.WritePropertyName("PERIODO")
-                    ' PERIODO comes from the path: the part before the first "." is split on "-",
-                    ' and the second piece is taken. C:\datos\390-0A.txt gives "0A". A path
+                    ' PERIODO comes from the file name: the part before the first "." is split on
+                    ' "-", and the second piece is taken. C:\datos\390-0A.txt gives "0A". A name
                     ' without "-" there throws and ends up in the Catch below.
-                    jw.WriteValue(psFicheroValidar.Split(".")(0).Split("-")(1))
+                    jw.WriteValue(Path.GetFileName(psFicheroValidar).Split(".")(0).Split("-")(1))
                     jw.WritePropertyName("NRC")
                     ' This ReadLine must stay after the three reads above, since it takes the
                     ' fourth line.
@@ -268,7 +274,7 @@ Module Modelo390
                         ' payload with fewer fields throws into the Catch below.
                         cValPre.Url = ArrayResPres(1).Split("|")(5)
 
-                        cValPre.PostWithCert_DownloadPDF(sNifFirmante, "")
+                        cValPre.PostWithCert_DownloadPDF(sNifFirmante, psSerieCert)
 
                         If cValPre.TipoDevuelto = "PDF" Then
                             Funciones.GuardaFicheroPDF(cValPre.RespuestaPostByte, Path.GetDirectoryName(psFicheroValidar), "PRE_" & Path.GetFileNameWithoutExtension(psFicheroValidar))

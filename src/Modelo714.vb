@@ -26,8 +26,7 @@ Module Modelo714
 
             oRemotePost.Post()
             ' An HTML response means the return was rejected; a PDF response means it was
-            ' accepted. Any other type matches neither case, and the sub returns without ending
-            ' the process.
+            ' accepted. Any other type is logged and exits with -1.
             Select Case oRemotePost.TipoDevuelto
                 Case "HTML"
                     GuardaFicheroError(ParseErroresValidacionGenerico(oRemotePost.RespuestaPostString, 99), IO.Path.GetDirectoryName(psFicheroValidar), IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
@@ -36,6 +35,9 @@ Module Modelo714
                     ' The accepted PDF is saved next to the source file with a VAL_ prefix.
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -59,7 +61,7 @@ Module Modelo714
                 ' 2014 and 2015 share this endpoint; only the PRG value sent further down tells
                 ' them apart.
                 oRemotePost.Url = "https://prewww2.aeat.es/es13/l/zi22zilk0022"
-            Case Is > 2016
+            Case Is >= 2016
                 oRemotePost.Url = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali"
         End Select
 
@@ -110,6 +112,9 @@ Module Modelo714
                 Case "PDF"
                     GuardaFicheroPDF(oRemotePost.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "VAL_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
                     Environment.Exit(0)
+                Case Else
+                    EscribirLog("Respuesta del validador no reconocida")
+                    Environment.Exit(-1)
             End Select
         Catch ex As Exception
             EscribirLog(ex.ToString)
@@ -301,9 +306,10 @@ Module Modelo714
         Else
 
             lsResultado = "ERROR$"
-            ' The error codes are tried in the order E00 to E99, and each message goes on its own
-            ' CRLF-terminated line.
+            ' The error codes are tried in the order E00 to E99, up to the first missing one, and
+            ' each message goes on its own CRLF-terminated line.
             For liIndexError As Integer = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(liIndexError, "00") & ">") = -1 Then Exit For
                 liIndex = psHtmlToParse.IndexOf("<E" & Format(liIndexError, "00") & ">") + 5
                 lsTmp = psHtmlToParse.Substring(liIndex)
                 liIndexFinal = lsTmp.IndexOf("</E" & Format(liIndexError, "00") & ">")

@@ -122,7 +122,7 @@ Module Modelos2021
 
         Dim liModelo As Int16, liEjercicio As Int16, lsPeriodo As String = "", lsHTMLValidar As String = ""
         Try
-            lsHTMLValidar = New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "").Replace(vbTab, "")
+            lsHTMLValidar = IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "").Replace(vbTab, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -182,6 +182,7 @@ Module Modelos2021
 
             End Using
             oRemotePost.AddJSON(sw.ToString)
+            loFicheroParam.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)
@@ -222,7 +223,7 @@ Module Modelos2021
                     ' The sixth "|" field (index 5) of the successful response holds the URL of
                     ' the receipt PDF.
                     loRemotePostPDF.Url = laRespuesta(1).Split("|")(5)
-                    loRemotePostPDF.PostWithCert_DownloadPDF(lsFirNIF, "")
+                    loRemotePostPDF.PostWithCert_DownloadPDF(lsFirNIF, psSerieCert)
 
                     If loRemotePostPDF.TipoDevuelto = "PDF" Then
                         GuardaFicheroPDF(loRemotePostPDF.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "PRE_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))

@@ -35,7 +35,7 @@ Module PreLotes
 
                 ' Preparar objeto POST y firmar
                 Dim lsLine As String = ""
-                Do
+                Do Until loStream.EndOfStream
                     lsLine = loStream.ReadLine()
                     Dim larrLine() As String = lsLine.Split(";")
 
@@ -43,7 +43,8 @@ Module PreLotes
                     ' field 0 is not used.
                     Modelos2021.Presentar(CInt(larrLine(1)), larrLine(2), larrLine(3), larrLine(4), msNSerieCertPresentador)
 
-                Loop Until loStream.EndOfStream
+                Loop
+                loStream.Close()
             Else
                 EscribirLog("ERROR: Se canceló la confirmación de presentación masiva inicial")
                 Environment.Exit(-3)    'Cancelado por el usuario

@@ -35,9 +35,10 @@ cp server.cer "$DIR/server-home/.config/.mono/httplistener/443.cer"
 openssl rsa -in server.key -outform PVK -pvk-none -out "$DIR/server-home/.config/.mono/httplistener/443.pvk" 2>/dev/null
 
 HOME="$DIR/client-home" cert-sync --user ca.pem >/dev/null
-# The adviser, and a second taxpayer: each NIF matches exactly one certificate.
-for titular in "12345678Z|/C=ES/O=Asesoria Ejemplo SL/CN=12345678Z GARCIA LOPEZ JUAN" \
-               "87654321X|/C=ES/O=Martinez Ruiz Ana/CN=87654321X MARTINEZ RUIZ ANA"; do
+# The adviser (a company whose name holds a comma), and a second taxpayer (a person, no O=):
+# each NIF matches exactly one certificate.
+for titular in "12345678Z|/C=ES/O=Asesoria Ejemplo\, SL/CN=12345678Z GARCIA LOPEZ JUAN" \
+               "87654321X|/C=ES/CN=87654321X MARTINEZ RUIZ ANA"; do
   nif=${titular%%|*}
   firmar "$nif" "${titular#*|}" "extendedKeyUsage=clientAuth"
   HOME="$DIR/client-home" certmgr -add -c My "$nif.cer" >/dev/null

@@ -40,6 +40,13 @@ Public Class InformativasTests
     End Sub
 
     <Fact>
+    Public Sub ValidarUnDeclaranteErroneoGuardaLosErroresNumerados()
+        Dim e As New Ejecucion
+        Assert.Equal(-1, e.Ejecutar("VALINF", "2024", e.Fichero("m190.190", Registro("1", "180", "12345678Z"), Correcto(1)), "190", "True"))
+        Assert.Equal("Registro 1: se esperaba tipo 1, modelo 190 y ejercicio 2024", e.Leer("m190.txt").Trim())
+    End Sub
+
+    <Fact>
     Public Sub PresentarAceptadoGuardaCSVYJustificante()
         Dim e As New Ejecucion
         Assert.Equal(0, Presentar(e, Correcto, "space Tab space"))
@@ -49,8 +56,17 @@ Public Class InformativasTests
         Assert.Equal("https://prewww2.aeat.es/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.VisualizaSc?COMPLETA=SI&ORIGEN=C&CSV=" & sCampos(0), sCampos(3))
         Dim sPdf As String = e.Leer("PRE_m190.pdf")
         Assert.Contains("CSV: " & sCampos(0), sPdf)
-        Assert.Contains("Firmante: 12345678Z Asesoria Ejemplo SL", sPdf)
+        Assert.Contains("Firmante: 12345678Z Asesoria Ejemplo, SL", sPdf)
         Assert.False(e.Existe("m190.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PresentarMasDe40000RegistrosPideDosBloques()
+        Dim e As New Ejecucion
+        Dim lRegistros As New List(Of String) From {Correcto(0)}
+        lRegistros.AddRange(Enumerable.Repeat(Correcto(1), 40001))
+        Assert.Equal(0, Presentar(e, lRegistros.ToArray(), "space Tab space"))
+        Assert.Equal("40002", e.Leer("m190.out").Split("|"c)(2))
     End Sub
 
     <Fact>

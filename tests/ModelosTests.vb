@@ -20,6 +20,7 @@ Public Class ModelosTests
     <Theory>
     <InlineData("VAL303", "1T")>
     <InlineData("VAL714", Nothing)>
+    <InlineData("VAL200", Nothing)>
     Public Sub ValidarUnFicheroCorrectoGuardaElJustificante(ByVal psAccion As String, ByVal psPeriodo As String)
         Dim e As New Ejecucion
         Dim sFichero As String = e.Fichero("m.mod", Declaracion(psAccion.Substring(3), If(psPeriodo, "0A")))
@@ -56,7 +57,7 @@ Public Class ModelosTests
         Assert.Equal("https://prewww2.aeat.es/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.VisualizaSc?COMPLETA=SI&ORIGEN=E&CSV=" & sCampos(0), sCampos(5))
         Dim sPdf As String = e.Leer("PRE_m303.pdf")
         Assert.Contains("Presentacion modelo 303", sPdf)
-        Assert.Contains("Firmante: 12345678Z Asesoria Ejemplo SL", sPdf)
+        Assert.Contains("Firmante: 12345678Z Asesoria Ejemplo, SL", sPdf)
     End Sub
 
     <Fact>
@@ -90,7 +91,7 @@ Public Class ModelosTests
         Assert.Equal(0, e.Ejecutar({"PRELOTES", sLote, "TEST"}, "Confirmar", "space Tab space"))
         For Each sModelo As String In {"303", "111"}
             Assert.Equal(6, e.Leer("m" & sModelo & ".out").Split("|"c).Length)
-            Assert.Contains("Presentacion modelo " & sModelo, e.Leer("PRE_m" & sModelo & ".pdf"))
+            Assert.Contains("Firmante: 87654321X 87654321X MARTINEZ RUIZ ANA", e.Leer("PRE_m" & sModelo & ".pdf"))
         Next
         Assert.Contains("Certificado encontrado: CN=12345678Z", e.Log.Substring(e.Log.IndexOf("Certificado seleccionado")))
     End Sub
