@@ -11,7 +11,7 @@ Module Modelo111
         Dim sContenido As String = ""
         ' Line breaks are stripped so the file is sent as one continuous string, in the
         ' ISO-8859-15 encoding it is read with.
-        sContenido = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+        sContenido = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
 
         poPostServer.Url = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali"
         poPostServer.AddParamEncoded("MOD", "111") 'Modelo
@@ -50,7 +50,7 @@ Module Modelo111
     Public Sub Validar(psAnoFiscal As Integer, psFicheroValidar As String)
         Dim poPostServer As RemotePost = New RemotePost
         Dim sContenido As String = ""
-        sContenido = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+        sContenido = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
 
         poPostServer.Url = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali"
         poPostServer.AddParamEncoded("IDI", "ES") 'Idioma devuelto ES o CA
@@ -97,7 +97,7 @@ Module Modelo111
 
         Dim sContenido As String = ""
         Try
-            sContenido = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+            sContenido = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" + psFicheroValidar)
             EscribirLog(ex.ToString)

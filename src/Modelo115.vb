@@ -16,7 +16,7 @@ Module Modelo115
         Dim sFicheroValidacion As String = ""
 
         'Lectura del fichero
-        sFicheroValidacion = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+        sFicheroValidacion = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
         ' vbCrLf is the same pair as vbNewLine on Windows. Removing it sends the file as one FIC
         ' value.
         sFicheroValidacion = sFicheroValidacion.Replace(vbCrLf, "")
@@ -93,7 +93,7 @@ Module Modelo115
         'Lectura del fichero generado para envio y mainframe
         sFicheroValidacion = ""
         Try
-            sFicheroValidacion = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+            sFicheroValidacion = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroValidacion = sFicheroValidacion.Replace(vbNewLine, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)

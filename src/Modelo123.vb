@@ -11,6 +11,7 @@ Module Modelo123
         Dim oService As New RemotePost
         Dim sr As StreamReader = New StreamReader(psFicheroValidar, Encoding.GetEncoding("iso-8859-15"))
         Dim strFichero As String = sr.ReadToEnd()
+        sr.Close()
         ' Only CRLF pairs are removed, so the records are posted as one continuous string. A lone
         ' LF would remain.
         strFichero = strFichero.Replace(vbCrLf, "")
@@ -80,7 +81,7 @@ Module Modelo123
 
         Dim strContenidoDeclaracion As String = ""
         Try
-            strContenidoDeclaracion = New StreamReader(psFicheroValidar, Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+            strContenidoDeclaracion = File.ReadAllText(psFicheroValidar, Encoding.GetEncoding("iso-8859-15"))
             strContenidoDeclaracion = strContenidoDeclaracion.Replace(vbCrLf, "")
         Catch exDff As Exception
             EscribirLog("Fichero:" & psFicheroValidar)

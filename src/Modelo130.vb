@@ -17,7 +17,7 @@ Module Modelo130
         Try
             ' The file is read as ISO-8859-15, so accented letters reach the service as written in
             ' the file.
-            sFicheroValidacion = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+            sFicheroValidacion = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             ' Line breaks are stripped so the whole file goes as a single FIC value. Only CR+LF
             ' pairs are removed; a lone LF stays.
             sFicheroValidacion = sFicheroValidacion.Replace(vbNewLine, "")
@@ -71,7 +71,7 @@ Module Modelo130
         Dim sFicheroValidacion As String = ""
 
         Try
-            sFicheroValidacion = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+            sFicheroValidacion = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroValidacion = sFicheroValidacion.Replace(vbNewLine, "")
 
         Catch ex As Exception
@@ -135,7 +135,7 @@ Module Modelo130
         'Lectura del fichero generado para envio y mainframe
         sFicheroValidacion = ""
         Try
-            sFicheroValidacion = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd()
+            sFicheroValidacion = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroValidacion = sFicheroValidacion.Replace(vbNewLine, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)

@@ -15,6 +15,7 @@ Module Modelo216
             ' string, while a lone LF is kept.
             Dim sr As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             Dim sData As String = sr.ReadToEnd()
+            sr.Close()
             sDatosFormulario = sData.Replace(vbCrLf, "")
         Catch e As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -79,6 +80,7 @@ Module Modelo216
         Try
             Dim sr As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             Dim sData As String = sr.ReadToEnd()
+            sr.Close()
             sDatosFormulario = sData.Replace(vbCrLf, "")
         Catch e As Exception
             EscribirLog("Fichero:" & psFicheroValidar)

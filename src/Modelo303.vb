@@ -27,6 +27,7 @@ Module Modelo303
             ' it.
             Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFic = sReader.ReadToEnd().Replace(vbCrLf, "")
+            sReader.Close()
         Catch ex As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
             Funciones.EscribirLog(ex.ToString())
@@ -87,6 +88,7 @@ Module Modelo303
         Try
             Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFic = sReader.ReadToEnd().Replace(vbCrLf, "")
+            sReader.Close()
         Catch ex As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
             Funciones.EscribirLog(ex.ToString())
@@ -147,6 +149,7 @@ Module Modelo303
         Try
             Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFic = sReader.ReadToEnd().Replace(vbCrLf, "")
+            sReader.Close()
         Catch ex As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
             Funciones.EscribirLog(ex.ToString())

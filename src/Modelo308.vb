@@ -17,6 +17,7 @@ Module Modelo308
             ' survives.
             srFichero = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sContenidoFichero = srFichero.ReadToEnd.Replace(vbCrLf, "")
+            srFichero.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -82,7 +83,7 @@ Module Modelo308
 
         sContenidoFichero = ""
         Try
-            sContenidoFichero = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd().Replace(vbCrLf, "")
+            sContenidoFichero = System.IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

@@ -17,6 +17,7 @@ Module Modelo309
             ' the posted content.
             srFichero = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sContenidoFichero = srFichero.ReadToEnd.Replace(vbCrLf, "")
+            srFichero.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -83,7 +84,7 @@ Module Modelo309
 
         sContenidoFichero = ""
         Try
-            sContenidoFichero = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd().Replace(vbCrLf, "")
+            sContenidoFichero = System.IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

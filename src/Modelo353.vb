@@ -21,7 +21,7 @@ Module Modelo353
         Try
             ' The declaration is read as ISO-8859-15 and sent as one string. Only CRLF pairs are
             ' removed, so a lone LF stays in the content.
-            lsContFich = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+            lsContFich = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -81,7 +81,7 @@ Module Modelo353
         Dim lsContFich As String = ""
 
         Try
-            lsContFich = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+            lsContFich = File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

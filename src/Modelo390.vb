@@ -26,6 +26,7 @@ Module Modelo390
             ' one line.
             Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFic = sReader.ReadToEnd().Replace(vbCrLf, "")
+            sReader.Close()
         Catch ex As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
             Funciones.EscribirLog(ex.ToString())
@@ -80,6 +81,7 @@ Module Modelo390
         ' reaches the caller instead of ending with -1.
         Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
         Dim sFic As String = sReader.ReadToEnd().Replace(vbCrLf, "")
+        sReader.Close()
 
         cRP.Url = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali" ' PREPRODUCCIÓN
 
@@ -151,6 +153,7 @@ Module Modelo390
         Try
             Dim sReader As StreamReader = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFic = sReader.ReadToEnd().Replace(vbCrLf, "")
+            sReader.Close()
         Catch ex As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
             Funciones.EscribirLog(ex.ToString())

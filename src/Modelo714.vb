@@ -7,7 +7,7 @@ Module Modelo714
         Try
             ' The whole file is read as ISO-8859-15 and its CRLF line breaks are removed, so the
             ' return travels as a single FIC field.
-            lsHTMLValidar = New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+            lsHTMLValidar = IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -50,7 +50,7 @@ Module Modelo714
     Public Sub Validar(ByVal psAnoFiscal As Integer, ByVal psFicheroValidar As String, ByVal pbValida As Boolean)
         Dim oRemotePost As New RemotePost
 
-        Dim lsHTMLValidar As String = New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+        Dim lsHTMLValidar As String = IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
 
         Select Case psAnoFiscal
             Case 2013
@@ -139,7 +139,7 @@ Module Modelo714
 
         Dim lsHTMLValidar As String = ""
         Try
-            lsHTMLValidar = New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "")
+            lsHTMLValidar = IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

@@ -11,7 +11,7 @@ Module Modelos2021
         Dim lsHTMLValidar As String = ""
         Try
             ' Tabs are removed as well as CRLF before the content is embedded in the JSON body.
-            lsHTMLValidar = New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).ReadToEnd.Replace(vbCrLf, "").Replace(vbTab, "")
+            lsHTMLValidar = IO.File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "").Replace(vbTab, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
