@@ -225,7 +225,6 @@ Module Funciones
     Public Function ObtenerNombreCertificado(ByVal psNIFAsesor As String) As String
         Dim store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
-        Dim cert As X509Certificate2 = New X509Certificate2()
         ' Searches the current user's personal store. FindBySubjectName matches any subject
         ' containing the NIF text, and validOnly True keeps only certificates that pass chain
         ' validation. The first match is used.

@@ -17,12 +17,8 @@ Module Informativas
     ''' </summary>
     Sub Validar(psAnoFiscal As Integer, psFicheroValidar As String, piModelo As Integer, pbValida As Boolean)
         Dim lsServidor = ""
-        Dim lsHid = ""
         Dim lStream As StreamReader = Nothing
-        Dim lsConf As String = ""
         Dim lsResHTML As String = ""
-        Dim lsResPDF As String = ""
-        Dim lsNif As String = ""
 
         'Servidor
         lsServidor = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali"
@@ -97,15 +93,9 @@ Module Informativas
         Dim lsServidor = ""
         Dim lsHid = ""
         Dim lStream As StreamReader = Nothing
-        Dim lsConf As String = ""
-        Dim lsResHTML As String = ""
-        Dim lsResPDF As String = ""
-        Dim lsNif As String = ""
         Dim poster As RemotePost
         Dim lsCadenaEnvio As String
         Dim lsRes As String
-        Dim liResult As Integer
-        Dim lsBaseUrl As String
 
         ' For 2017, model 349 goes to the zi22 server and every other model goes to ServVali.
         ' Before 2017 the server depends on the model.
@@ -284,7 +274,6 @@ Module Informativas
     ''' </summary>
     Sub PresentarTGVI(psFicheroParam As String, psFicheroValidar As String, psServidores As String, Optional psSerieCert As String = "")
         Dim lsEndpoint As String = ""
-        Dim liResult As Integer
         Dim lsResHTML As String = ""
         Dim liModelo As Short
         Dim liEjercicio As Short
@@ -292,15 +281,11 @@ Module Informativas
         Dim lsNif As String = ""
         Dim lsNifDeclarante As String = ""
         Dim lsNombreDeclarante As String = ""
-        Dim liOrden As Short
         Dim lsCodigo As String = ""
         Dim lsMensaje As String = ""
         Dim lsIdEnvio As String = ""
         Dim lsStatus As String = ""
         Dim lsSigBloque As String = ""
-        Dim lsDeclaStatus As String = ""
-        Dim lsDeclaPresentar As String = ""
-        Dim lsDeclaServidor As String = ""
         Try
             Dim fileReader As New StreamReader(psFicheroParam, True)
             liModelo = fileReader.ReadLine()
@@ -356,12 +341,7 @@ Module Informativas
 
         Dim lStream As New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
         Dim lsCadena As String
-        Dim lsResultado As String
         Dim lsSubirFichero As String = ""
-        Dim lsDecodeCad As String = ""
-        Dim lsCadDescarga As String = ""
-        Dim lsRecupAvisos As String = ""
-        Dim lsResult As String = ""
 
         ' Only the first line is read here. The stream stays open so EnviarDatos can send the
         ' remaining lines.
@@ -371,8 +351,6 @@ Module Informativas
         Else
             lsEndpoint = "https://www1.agenciatributaria.gob.es/wlpl/OVPT-NTGV/InicializarEnvio"
         End If
-
-        Dim lNumBloques As Integer
 
         lsResHTML = lClient.UploadString(lsEndpoint, "POST", lsCadena)
         lsCodigo = lClient.ResponseHeaders.Item("CODIGO")
