@@ -244,8 +244,7 @@ Module Funciones
         If sSujeto.IndexOf(vbLf & "O=") = -1 Then Return ElCertificado.GetNameInfo(X509NameType.SimpleName, False)
         Dim iPosIni As Integer = sSujeto.IndexOf(vbLf & "O=") + 3
         Dim iPosFin As Integer = sSujeto.IndexOf(vbLf, iPosIni)
-        Dim Valor As String = sSujeto.Substring(iPosIni, iPosFin - (iPosIni))
-        Return Valor
+        Return sSujeto.Substring(iPosIni, iPosFin - iPosIni)
     End Function
 
     Public Function ParsePresentacionJSON(ByVal psRespuesta As JObject) As String

@@ -334,7 +334,7 @@ Module Informativas
             Case Is <= 1
                 lClient.Headers.Set("NUMBLOQUES", "1")
             Case Else
-                lClient.Headers.Set("NUMBLOQUES", Short.Parse(Math.Ceiling(lPartes)).ToString)
+                lClient.Headers.Set("NUMBLOQUES", Math.Ceiling(lPartes).ToString)
         End Select
 
         lClient.Headers.Set("CODIFICACION", "ISO8859-1")
@@ -459,7 +459,7 @@ Module Informativas
             Dim lFConfirmPresentacion As ConfirmPresentacion = New ConfirmPresentacion()
             With lFConfirmPresentacion
                 .Modelo = "Informativas " + liModelo.ToString
-                .Preproduccion = IIf(psServidores = "TEST", True, False)
+                .Preproduccion = psServidores = "TEST"
                 .PresentadorNIF = lsNif
                 .DeclaranteNIF = lsNifDeclarante
                 .DeclaranteNombre = lsNombreDeclarante

@@ -77,7 +77,7 @@ Module Modelo100
                     If psAviso = True Then
                         GuardaFicheroError("DOMICILIO NO RATIFICADO. Cargando Servicio de ratificación de domicilios en navegador", lsFolderExportacion, psNIF)
                         Dim lForm = New AvisoRatDom
-                        lForm.Preproduccion = IIf(psServidores = "TEST", True, False)
+                        lForm.Preproduccion = psServidores = "TEST"
                         lForm.Contribuyente = psNIF & " - " & psANR
                         If lForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
                             Dim l = ""

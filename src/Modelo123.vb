@@ -126,7 +126,7 @@ Module Modelo123
         If gbSaltarConfirmPresentacion = False Then
             Dim cFrmConfirm As New ConfirmPresentacion
             cFrmConfirm.Modelo = "123"
-            cFrmConfirm.Preproduccion = IIf(psServidores = "TEST", True, False)
+            cFrmConfirm.Preproduccion = psServidores = "TEST"
             cFrmConfirm.PresentadorNIF = strNifPresentador
             cFrmConfirm.DeclaranteNIF = strNifDeclarante
             cFrmConfirm.DeclaranteNombre = strNombreDeclarante

@@ -20,7 +20,7 @@ Module Modelo131
             ' Only CR+LF pairs are removed, so a file with bare LF line ends keeps them inside
             ' FIC.
             sFileContent = _
-                CStr(File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+                File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -72,7 +72,7 @@ Module Modelo131
 
         Try
             sFileContent = _
-                CStr(File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+                File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -136,7 +136,7 @@ Module Modelo131
 
         Try
             sFileContent = _
-                CStr(File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+                File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

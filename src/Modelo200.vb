@@ -18,8 +18,8 @@ Module Modelo200
         Dim oRemotePost As New RemotePost
         ' There is no Try here, so a read failure raises to the caller instead of being logged
         ' with exit -1.
-        Dim sFileContent As String = CStr(File.ReadAllText(psFicheroValidar, _
-                                         System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+        Dim sFileContent As String = File.ReadAllText(psFicheroValidar, _
+                                         System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
 
         Select Case psAnoFiscal
             Case 2013
@@ -146,8 +146,8 @@ Module Modelo200
         ' This overload always posts to prewww2 with the short parameter set, whatever the year,
         ' so there is no production choice here. A read failure also raises to the caller.
         Dim oRemotePost As New RemotePost
-        Dim sFileContent As String = CStr(File.ReadAllText(psFicheroValidar, _
-                                         System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+        Dim sFileContent As String = File.ReadAllText(psFicheroValidar, _
+                                         System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
 
         oRemotePost.Url = "https://prewww2.aeat.es/wlpl/PFTW-PICW/ServVali"
         oRemotePost.AddParamEncoded("MOD", "200")
@@ -200,7 +200,7 @@ Module Modelo200
 
         Try
             sFileContent = _
-                CStr(File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))).Replace(vbCrLf, "")
+                File.ReadAllText(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15")).Replace(vbCrLf, "")
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)

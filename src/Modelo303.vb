@@ -209,7 +209,7 @@ Module Modelo303
 
             Dim dialogoConfirmPresentacion As New ConfirmPresentacion() With {
                 .Modelo = "303",
-                .Preproduccion = If(psServidores = "TEST", True, False),
+                .Preproduccion = psServidores = "TEST",
                 .PresentadorNIF = sNifFirmante,
                 .DeclaranteNIF = sNifDeclarante,
                 .DeclaranteNombre = sNombreDeclarante

@@ -242,7 +242,7 @@ Module Modelo390
 
             Dim dialogoConfirmPresentacion As New ConfirmPresentacion() With {
                 .Modelo = "390",
-                .Preproduccion = If(psServidores = "TEST", True, False),
+                .Preproduccion = psServidores = "TEST",
                 .PresentadorNIF = sNifFirmante,
                 .DeclaranteNIF = sNifDeclarante,
                 .DeclaranteNombre = sNombreDeclarante

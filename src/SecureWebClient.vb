@@ -69,15 +69,13 @@ Public Class SecureWebClient
     End Function
 
     Public Function ObtenerCertificado(ByVal lsNIFCIF As String) As X509Certificate
-        Dim sNIFCIF As String = lsNIFCIF
-
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
 
         Dim oCert As X509Certificate2 = New X509Certificate2()
         ' FindBySubjectName matches any subject containing the text. With validOnly False it
         ' also returns expired or untrusted certificates, so several matches are possible.
-        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, sNIFCIF, False)
+        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, lsNIFCIF, False)
         ' No match ends the process with exit code -1.
         If (collection.Count = 0) Then
             Funciones.EscribirLog("ERROR: No se ha encontrado ningún certificado válido para el NIF/CIF: " & lsNIFCIF)
@@ -90,7 +88,7 @@ Public Class SecureWebClient
         ' With several matches the user chooses one. Cancelling ends the process with exit
         ' code -2.
         If collection.Count > 1 Then
-            Dim sLeyenda = "Se encontraron varios certificados para el NIF " & sNIFCIF & ". Seleccione el correspondiente a la persona física."
+            Dim sLeyenda = "Se encontraron varios certificados para el NIF " & lsNIFCIF & ". Seleccione el correspondiente a la persona física."
             Dim coll As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection, "Seguridad de Windows", sLeyenda, X509SelectionFlag.SingleSelection)
             If (coll.Count > 0) Then
                 oCert = coll.Item(0)
@@ -107,8 +105,6 @@ Public Class SecureWebClient
     End Function
 
     Public Function ObtenerCertificadoBySN(ByVal psSerialNumber As String) As X509Certificate
-        Dim sSerialNumer As String = psSerialNumber
-
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
 
@@ -116,7 +112,7 @@ Public Class SecureWebClient
         ' With validOnly True only certificates that pass chain validation are returned. An
         ' installed but invalid certificate therefore counts as not found, and the process
         ' exits with code -2.
-        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySerialNumber, sSerialNumer, True)
+        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySerialNumber, psSerialNumber, True)
         If (collection.Count = 0) Then
             Funciones.EscribirLog("ERROR: No se ha encontrado ningún certificado válido. Número de serie: " & psSerialNumber)
             Funciones.EscribirLog("Llamada devuelve error -2")
