@@ -452,9 +452,8 @@ Module Informativas
             End If
         End If
 
-        ' Stays 1 when confirmation is skipped, so filing goes ahead. ShowDialog returns 1 for
-        ' DialogResult.OK.
-        Dim lSeg As Integer = 1
+        ' Stays OK when confirmation is skipped, so filing goes ahead.
+        Dim lSeg As Integer = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim lFConfirmPresentacion As ConfirmPresentacion = New ConfirmPresentacion()
             With lFConfirmPresentacion
@@ -468,7 +467,7 @@ Module Informativas
             lSeg = lFConfirmPresentacion.ShowDialog
         End If
 
-        If lSeg = 1 Then
+        If lSeg = DialogResult.OK Then
             Try
 
                 lClient.Headers.Clear()

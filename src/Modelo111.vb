@@ -140,8 +140,8 @@ Module Modelo111
             End If
         End Try
 
-        ' 1 is DialogResult.OK. Starting at 1 means skipping the dialog counts as confirmation.
-        Dim iOpSelect As Integer = 1
+        ' Starting at OK means skipping the dialog counts as confirmation.
+        Dim iOpSelect As Integer = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim elFormConfirmPres As ConfirmPresentacion = New ConfirmPresentacion
             elFormConfirmPres.Modelo = "111"
@@ -152,7 +152,7 @@ Module Modelo111
             iOpSelect = elFormConfirmPres.ShowDialog()
         End If
 
-        If iOpSelect = 1 Then
+        If iOpSelect = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     poPostServer.PostWithCert_Modelos(sNIFPres, psSerieCert)

@@ -132,7 +132,7 @@ Module Modelo115
         End Try
 
         'Pedir confirmación
-        bContinuar = 1 'Si/Aceptar
+        bContinuar = DialogResult.OK 'Si/Aceptar
         ' True skips the dialog and proceeds as if accepted.
         If gbSaltarConfirmPresentacion = False Then
             Dim frmpresentacionForm As New AEATCom.ConfirmPresentacion With {
@@ -142,11 +142,11 @@ Module Modelo115
                 .DeclaranteNIF = sNIFDeclarante,
                 .DeclaranteNombre = sNombreDeclarante
             }
-            ' Only DialogResult.OK (1) continues; closing the dialog counts as cancelling.
+            ' Only DialogResult.OK continues; closing the dialog counts as cancelling.
             bContinuar = frmpresentacionForm.ShowDialog
         End If
 
-        If bContinuar = 1 Then
+        If bContinuar = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oEnviar.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

@@ -120,9 +120,8 @@ Module Modelo123
             End If
         End Try
 
-        ' 1 is DialogResult.OK. When gbSaltarConfirmPresentacion is True, no dialog is shown and
-        ' submission goes ahead.
-        Dim intResultado As Integer = 1
+        ' When gbSaltarConfirmPresentacion is True, no dialog is shown and submission goes ahead.
+        Dim intResultado As Integer = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim cFrmConfirm As New ConfirmPresentacion
             cFrmConfirm.Modelo = "123"
@@ -133,7 +132,7 @@ Module Modelo123
             intResultado = cFrmConfirm.ShowDialog
         End If
 
-        If intResultado = 1 Then
+        If intResultado = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oService.PostWithCert_Modelos(strNifPresentador, psSerieCert)

@@ -176,7 +176,7 @@ Module Modelo130
         End Try
 
         'Pedir confirmación
-        bContinuar = 1 'Si/Aceptar
+        bContinuar = DialogResult.OK 'Si/Aceptar
         ' When gbSaltarConfirmPresentacion is True the dialog is skipped and the return is sent as
         ' if accepted.
         If gbSaltarConfirmPresentacion = False Then
@@ -187,12 +187,12 @@ Module Modelo130
                 .DeclaranteNIF = sNIFDeclarante,
                 .DeclaranteNombre = sNombreDeclarante
             }
-            ' ShowDialog returns a DialogResult, where 1 is DialogResult.OK. Every other result,
-            ' including closing the window, cancels the submission.
+            ' Every result other than DialogResult.OK, including closing the window, cancels the
+            ' submission.
             bContinuar = frmpresentacionForm.ShowDialog
         End If
 
-        If bContinuar = 1 Then
+        If bContinuar = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oEnviar.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

@@ -177,9 +177,8 @@ Module Modelo131
             End If
         End Try
 
-        ' This starts at 1 so that skipping the dialog files straight away. 1 is the value of
-        ' DialogResult.OK returned by ShowDialog.
-        Dim nSalida As Integer = 1
+        ' This starts at OK so that skipping the dialog files straight away.
+        Dim nSalida As Integer = DialogResult.OK
         ' Para poder saltar mensajes interactivos mediante parámetros
         If Not gbSaltarConfirmPresentacion Then
             nSalida = New ConfirmPresentacion With {.Modelo = "131", _
@@ -190,7 +189,7 @@ Module Modelo131
                                                     }.ShowDialog()
         End If
 
-        If nSalida = 1 Then
+        If nSalida = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oRemotePost.PostWithCert_Modelos(sFirmNif, psSerieCert)

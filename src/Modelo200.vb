@@ -241,9 +241,8 @@ Module Modelo200
             End If
         End Try
 
-        ' This starts at 1, which equals DialogResult.OK, so skipping the dialog goes straight to
-        ' filing.
-        Dim nSalida As Integer = 1
+        ' This starts at OK, so skipping the dialog goes straight to filing.
+        Dim nSalida As Integer = DialogResult.OK
         ' Para poder saltar mensajes interactivos mediante parámetros
         If Not gbSaltarConfirmPresentacion Then
             nSalida = New ConfirmPresentacion With {.Modelo = "200", _
@@ -254,7 +253,7 @@ Module Modelo200
                                                     }.ShowDialog()
         End If
 
-        If nSalida = 1 Then
+        If nSalida = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oRemotePost.PostWithCert_Modelos(sFirmNif, psSerieCert)

@@ -201,9 +201,8 @@ Module Modelo303
 
         End Try
 
-        ' 1 is the value of DialogResult.OK, so the submission goes ahead when the confirmation
-        ' dialog is skipped.
-        Dim iResultPres As Int32 = 1
+        ' Starting at OK, the submission goes ahead when the confirmation dialog is skipped.
+        Dim iResultPres As Int32 = DialogResult.OK
 
         If Funciones.gbSaltarConfirmPresentacion = False Then
 

@@ -165,8 +165,8 @@ Module Modelo308
         End Try
 
         'Petición confirmación del usuario
-        iConfirm = 1
-        ' With confirmation skipped, iConfirm stays at 1 (DialogResult.OK), and filing proceeds.
+        iConfirm = DialogResult.OK
+        ' With confirmation skipped, iConfirm stays at OK, and filing proceeds.
         If gbSaltarConfirmPresentacion = False Then
             With New ConfirmPresentacion
                 .Modelo = "308"
@@ -178,7 +178,7 @@ Module Modelo308
             End With
         End If
 
-        If iConfirm = 1 Then
+        If iConfirm = DialogResult.OK Then
 
             Try
                 If psSerieCert <> "" Then

@@ -166,9 +166,8 @@ Module Modelo309
         End Try
 
         'Petición confirmación del usuario
-        iConfirm = 1
-        ' Skipping confirmation leaves iConfirm at 1, which is DialogResult.OK, so filing goes
-        ' ahead without asking.
+        iConfirm = DialogResult.OK
+        ' Skipping confirmation leaves iConfirm at OK, so filing goes ahead without asking.
         If gbSaltarConfirmPresentacion = False Then
             With New ConfirmPresentacion
                 .Modelo = "309"
@@ -180,7 +179,7 @@ Module Modelo309
             End With
         End If
 
-        If iConfirm = 1 Then
+        If iConfirm = DialogResult.OK Then
 
             Try
                 If psSerieCert <> "" Then

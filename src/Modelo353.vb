@@ -169,9 +169,8 @@ Module Modelo353
 
         ' OK, ahora sí hay que dar la oportunidad al usuario para que pulse el 
         ' botón Cancelar si lo cree conveniente.
-        Dim liResult As Integer = 1
-        ' liResult starts at 1 so that skipping the confirmation counts as accepted. 1 matches
-        ' DialogResult.OK from ShowDialog.
+        Dim liResult As Integer = DialogResult.OK
+        ' liResult starts at OK so that skipping the confirmation counts as accepted.
         If Not gbSaltarConfirmPresentacion Then
             Dim lfConf As New ConfirmPresentacion()
             lfConf.Modelo = "353"
@@ -181,7 +180,7 @@ Module Modelo353
             lfConf.DeclaranteNombre = lsRazonSoc
             liResult = lfConf.ShowDialog
         End If
-        If liResult = 1 Then
+        If liResult = DialogResult.OK Then
 
             Try
                 oRemotePost.PostWithCert_Modelos(lsFIRNIF, "")

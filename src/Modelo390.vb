@@ -234,9 +234,8 @@ Module Modelo390
 
         End Try
 
-        ' 1 equals DialogResult.OK, so skipping the confirmation dialog lets the submission go
-        ' ahead.
-        Dim iResultPres As Int32 = 1
+        ' Starting at OK, skipping the confirmation dialog lets the submission go ahead.
+        Dim iResultPres As Int32 = DialogResult.OK
 
         If Funciones.gbSaltarConfirmPresentacion = False Then
 

@@ -202,7 +202,7 @@ Module Modelo714
             Environment.Exit(-1)
         End Try
         'pedir confirmación antes de enviar
-        Dim liConfirm As Integer = 1
+        Dim liConfirm As Integer = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Dim oConfirm As New ConfirmPresentacion
             oConfirm.Modelo = "714"
@@ -212,7 +212,7 @@ Module Modelo714
             oConfirm.DeclaranteNombre = lsDeclaranteNombre
             liConfirm = oConfirm.ShowDialog()
         End If
-        If liConfirm = 1 Then   'OK
+        If liConfirm = DialogResult.OK Then
 
             Try
                 If psSerieCert <> "" Then

@@ -191,7 +191,7 @@ Module Modelos2021
             Environment.Exit(-9)
         End Try
         'pedir confirmación antes de enviar
-        Dim liConfirm As Integer = 1
+        Dim liConfirm As Integer = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Dim oConfirm As New ConfirmPresentacion
             oConfirm.Modelo = liModelo.ToString
@@ -202,7 +202,7 @@ Module Modelos2021
             liConfirm = oConfirm.ShowDialog()
         End If
 
-        If liConfirm = 1 Then   'OK
+        If liConfirm = DialogResult.OK Then
 
             Try
                 If psSerieCert <> "" Then
