@@ -41,7 +41,7 @@ Public Class AvisoRatDom
         Me.DialogResult = Windows.Forms.DialogResult.OK
     End Sub
 
-    Private Sub ConfirmPresentacion_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub AvisoRatDom_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The label's design text holds the XXX placeholder that is swapped for the contributor
         ' here.
         txtDatosContribuyente.Text = txtDatosContribuyente.Text.Replace("XXX", msContribuyente)

@@ -28,7 +28,7 @@ Public Class ConfirmPresentacion
         End Set
     End Property
 
-    Private Sub ConfirmPresentacionModelo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub ConfirmPresentacion_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = "Confirmar Presentación"
         lblTituloModelo.Text = "Confirmación PRESENTACIÓN modelo " & msModelo
         lblDeclarante.Text = "presentará la declaración de " & msDeclaranteNIF & " - " & msDeclaranteNombre

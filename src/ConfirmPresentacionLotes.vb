@@ -39,7 +39,7 @@ Public Class ConfirmPresentacionLotes
     ''' PresentadorNIF and Preproduccion must be set before the form is shown, because they are read
     ''' here.
     ''' </summary>
-    Private Sub ConfirmPresentacion_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub ConfirmPresentacionLotes_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         lblPresentador.Text = msPresentadorNIF & " - " & ObtenerNombreCertificado()
         lblPreproduccion.Visible = mbPre
     End Sub

@@ -27,10 +27,10 @@ Partial Module DatosFiscales
 
         ' The reference is never sent as typed. It is hashed with SHA-512 over its ISO-8859-15
         ' bytes and sent as 128 uppercase hex characters: 64 bytes, two characters each with "X2".
-        Dim containerHash As Byte() = SHA512.Create().ComputeHash(Encoding.GetEncoding("iso-8859-15").GetBytes(psReferencia))
+        Dim referenciaHash As Byte() = SHA512.Create().ComputeHash(Encoding.GetEncoding("iso-8859-15").GetBytes(psReferencia))
         Dim stringBuilder As New StringBuilder
-        For i = 0 To containerHash.Length - 1
-            stringBuilder.Append(containerHash(i).ToString("X2"))
+        For i = 0 To referenciaHash.Length - 1
+            stringBuilder.Append(referenciaHash(i).ToString("X2"))
         Next
 
         ' From 2024 the hash goes in "hnr12" with no language flag. Earlier years send it as

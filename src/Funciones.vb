@@ -191,9 +191,9 @@ Module Funciones
 
     'Guarda un fichero Pdf
     Public Sub GuardaFicheroPDF(ByVal psContenido() As Byte, ByVal psDirectorio As String, ByVal psFichero As String)
-        Dim psFicheroError As String = psDirectorio & "\" & psFichero & ".pdf"
+        Dim psFicheroPDF As String = psDirectorio & "\" & psFichero & ".pdf"
         ' Overwrites an existing file of the same name.
-        File.WriteAllBytes(psFicheroError, psContenido)
+        File.WriteAllBytes(psFicheroPDF, psContenido)
     End Sub
 
     Public Sub GuardaFicheroError(ByVal psContenido As String, ByVal psDirectorio As String, ByVal psFichero As String)

@@ -399,11 +399,11 @@ Module Informativas
         lsStatus = lClient.ResponseHeaders.Item("ESTADO")
 
 
-        Dim lsTotalT2k0 As String = lClient.ResponseHeaders.Item("TOTALT2KO")
+        Dim lsTotalT2KO As String = lClient.ResponseHeaders.Item("TOTALT2KO")
         Dim lsAviso As String = lClient.ResponseHeaders.Item("AVISOS")
         ' A FINALIZADO or PRESENTADO state with rejected records (TOTALT2KO above zero) saves the
         ' error list and stops the filing.
-        If (lsStatus = "FINALIZADO" Or lsStatus = "PRESENTADO") AndAlso Integer.Parse(lsTotalT2k0) > 0 Then
+        If (lsStatus = "FINALIZADO" Or lsStatus = "PRESENTADO") AndAlso Integer.Parse(lsTotalT2KO) > 0 Then
             lClient.Headers.Clear()
             lClient.Headers.Set("IDENVIO", lsIdEnvio)
             lClient.Headers.Set("CODIFICACION", "ISO8859-1")

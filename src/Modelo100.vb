@@ -80,23 +80,23 @@ Module Modelo100
                         lForm.Preproduccion = psServidores = "TEST"
                         lForm.Contribuyente = psNIF & " - " & psANR
                         If lForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                            Dim l = ""
+                            Dim lsUrl = ""
                             If psServidores = "TEST" Then
-                                l = "https://prewww1.aeat.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
+                                lsUrl = "https://prewww1.aeat.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
                             Else
                                 ' On the real servers the host depends on how the user will
                                 ' identify: www1 for a certificate, www9 for a reference.
                                 Select Case lForm.TipoAcceso
                                     Case "CERTIFICADO"
-                                        l = "https://www1.agenciatributaria.gob.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
+                                        lsUrl = "https://www1.agenciatributaria.gob.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
                                     Case "REFERENCIA"
-                                        l = "https://www9.agenciatributaria.gob.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
+                                        lsUrl = "https://www9.agenciatributaria.gob.es/wlpl/TOAG-JDIT/RatIdentificacion?COD_SERVICIO=MDAPL"
                                 End Select
                             End If
                             Dim p As New Process()
                             ' Shell execution makes the URL open in the default browser.
                             p.StartInfo.UseShellExecute = True
-                            p.StartInfo.FileName = l
+                            p.StartInfo.FileName = lsUrl
                             p.Start()
                         End If
                     Else

@@ -79,7 +79,7 @@ Module Modelo115
         Dim sNIFPresentador As String
         Dim sNIFDeclarante As String
         Dim sNombreDeclarante As String
-        Dim bContinuar As Integer
+        Dim iContinuar As Integer
 
         ' Only "TEST" and "REAL" set a URL. TEST submits to prewww1, while the PDF below comes
         ' from prewww2.
@@ -132,7 +132,7 @@ Module Modelo115
         End Try
 
         'Pedir confirmación
-        bContinuar = DialogResult.OK 'Si/Aceptar
+        iContinuar = DialogResult.OK 'Si/Aceptar
         ' True skips the dialog and proceeds as if accepted.
         If gbSaltarConfirmPresentacion = False Then
             Dim frmpresentacionForm As New AEATCom.ConfirmPresentacion With {
@@ -143,10 +143,10 @@ Module Modelo115
                 .DeclaranteNombre = sNombreDeclarante
             }
             ' Only DialogResult.OK continues; closing the dialog counts as cancelling.
-            bContinuar = frmpresentacionForm.ShowDialog
+            iContinuar = frmpresentacionForm.ShowDialog
         End If
 
-        If bContinuar = DialogResult.OK Then
+        If iContinuar = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oEnviar.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

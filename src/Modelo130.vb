@@ -121,7 +121,7 @@ Module Modelo130
         Dim sNIFPresentador As String
         Dim sNIFDeclarante As String
         Dim sNombreDeclarante As String
-        Dim bContinuar As Integer
+        Dim iContinuar As Integer
 
         ' Only "TEST" and "REAL" set a URL here. TEST submits to prewww1 but fetches the PDF from
         ' prewww2 further down.
@@ -176,7 +176,7 @@ Module Modelo130
         End Try
 
         'Pedir confirmación
-        bContinuar = DialogResult.OK 'Si/Aceptar
+        iContinuar = DialogResult.OK 'Si/Aceptar
         ' When gbSaltarConfirmPresentacion is True the dialog is skipped and the return is sent as
         ' if accepted.
         If gbSaltarConfirmPresentacion = False Then
@@ -189,10 +189,10 @@ Module Modelo130
             }
             ' Every result other than DialogResult.OK, including closing the window, cancels the
             ' submission.
-            bContinuar = frmpresentacionForm.ShowDialog
+            iContinuar = frmpresentacionForm.ShowDialog
         End If
 
-        If bContinuar = DialogResult.OK Then
+        If iContinuar = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oEnviar.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

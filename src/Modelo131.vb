@@ -213,17 +213,17 @@ Module Modelo131
 
                     ' In TEST the proof PDF is fetched from prewww2 although filing went to
                     ' prewww1. In REAL both use www1.
-                    Dim sOldUrl As String = "https://"
+                    Dim sUrlPDF As String = "https://"
                     Select Case psServidores
                         Case "TEST"
-                            sOldUrl &= "prewww2.aeat.es"
+                            sUrlPDF &= "prewww2.aeat.es"
                         Case "REAL"
-                            sOldUrl &= "www1.agenciatributaria.gob.es"
+                            sUrlPDF &= "www1.agenciatributaria.gob.es"
                     End Select
 
                     ' The CSV parameter is the first pipe field, which is the CEL value. For
                     ' "OK#X1|..." it is X1.
-                    oRemotePost2.Url = sOldUrl & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.vis.VisualizaSc" & _
+                    oRemotePost2.Url = sUrlPDF & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.vis.VisualizaSc" & _
                                        "?COMPLETA=SI&ORIGEN=E&NIF=" & sFirmNif & "&CSV=" & _
                                        sResultado(1).Split("|"c)(0)
                     If psSerieCert <> "" Then

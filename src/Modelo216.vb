@@ -66,7 +66,7 @@ Module Modelo216
         Dim sDatosFormulario As String
         Dim sDatosPresentador As String
         Dim sDatosDeclarante As String
-        Dim sDatosDeclaracion As String
+        Dim sNombreDeclarante As String
 
         Select Case psServidores
             Case "TEST"
@@ -95,12 +95,12 @@ Module Modelo216
         '--- leer datos del presentador ----
         sDatosPresentador = ""
         sDatosDeclarante = ""
-        sDatosDeclaracion = ""
+        sNombreDeclarante = ""
         Try
             Dim sr As New StreamReader(psFicheroParam, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sDatosPresentador = sr.ReadLine()
             sDatosDeclarante = sr.ReadLine()
-            sDatosDeclaracion = sr.ReadLine()
+            sNombreDeclarante = sr.ReadLine()
 
             Select Case piAnoFiscal
                 Case 2018, 2019
@@ -162,7 +162,7 @@ Module Modelo216
                 .Preproduccion = (psServidores = "TEST"),
                 .PresentadorNIF = sDatosPresentador,
                 .DeclaranteNIF = sDatosDeclarante,
-                .DeclaranteNombre = sDatosDeclaracion
+                .DeclaranteNombre = sNombreDeclarante
             }
             intConfirmar = f.ShowDialog()
         End If
@@ -241,7 +241,7 @@ Module Modelo216
         Dim iPos As Integer
         Dim sLineaTemp As String
         Dim iPosEnd As Integer
-        Dim ests As String = ""
+        Dim sResultado As String = ""
 
         If psHtmlToParse.IndexOf("<E00>") = -1 Then
             Dim lst As New ArrayList
@@ -250,17 +250,17 @@ Module Modelo216
             lst.Add("HOR")
             lst.Add("REG")
             lst.Add("JUS")
-            ests = "OK#"
+            sResultado = "OK#"
             For Each sNodo In lst
                 ' The +5 skips a five-character opening tag such as "<CEL>" or "<E07>". A missing
                 ' closing tag makes Substring throw, and Presentar's handler logs it.
                 iPos = psHtmlToParse.IndexOf("<" & sNodo & ">") + 5
                 sLineaTemp = psHtmlToParse.Substring(iPos)
                 iPosEnd = sLineaTemp.IndexOf("</" & sNodo & ">")
-                ests &= sLineaTemp.Substring(0, iPosEnd) & "|"
+                sResultado &= sLineaTemp.Substring(0, iPosEnd) & "|"
             Next
         Else
-            ests = "ERROR#"
+            sResultado = "ERROR#"
             ' Errors are read in order from E00, and the first missing number ends the list, so at
             ' most 100 are kept. Format pads the number, so 7 gives "E07".
             For i As Integer = 0 To 99
@@ -270,11 +270,11 @@ Module Modelo216
                 iPos = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 sLineaTemp = psHtmlToParse.Substring(iPos)
                 iPosEnd = sLineaTemp.IndexOf("</E" & Format(i, "00") & ">")
-                ests &= sLineaTemp.Substring(0, iPosEnd) & vbCrLf
+                sResultado &= sLineaTemp.Substring(0, iPosEnd) & vbCrLf
             Next
         End If
 
-        ParsePresentacion = ests
+        ParsePresentacion = sResultado
     End Function
 
 End Module

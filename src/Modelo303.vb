@@ -307,7 +307,7 @@ Module Modelo303
     ' -------------------------------------------------------------------------------------------------------------------------
     Private Function ParsePresentacion(ByVal psHtmlToParse As String) As String
 
-        Dim poRes As String = ""
+        Dim sRes As String = ""
 
         Dim iPos As Integer
         Dim iPosFinal As Integer
@@ -327,7 +327,7 @@ Module Modelo303
             ArrayCampos.Add("REG")
             ArrayCampos.Add("JUS")
 
-            poRes = "OK$"
+            sRes = "OK$"
 
             For Each sCampo As String In ArrayCampos
 
@@ -337,7 +337,7 @@ Module Modelo303
                 sTemp = psHtmlToParse.Substring(iPos)
                 iPosFinal = sTemp.IndexOf("</" & sCampo & ">")
                 ' Each value is followed by "|", so the values abc and 01 give "OK$abc|01|".
-                poRes &= sTemp.Substring(0, iPosFinal) & "|"
+                sRes &= sTemp.Substring(0, iPosFinal) & "|"
 
             Next
 
@@ -345,7 +345,7 @@ Module Modelo303
             'cuando la validación ha sido NOK
             'Para todas las posibles etiquetas <Enn></Enn>
 
-            poRes = "ERROR$"
+            sRes = "ERROR$"
 
             ' Error tags are read in order from E00, and the first missing number ends the list.
             ' E00, E01, E03 therefore gives two messages, and at most 100 are read.
@@ -359,13 +359,13 @@ Module Modelo303
                 iPos = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 sTemp = psHtmlToParse.Substring(iPos)
                 iPosFinalNOK = sTemp.IndexOf("</E" & Format(i, "00") & ">")
-                poRes &= sTemp.Substring(0, iPosFinalNOK) & vbCrLf
+                sRes &= sTemp.Substring(0, iPosFinalNOK) & vbCrLf
 
             Next
 
         End If
 
-        Return poRes
+        Return sRes
 
     End Function
 

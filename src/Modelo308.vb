@@ -68,7 +68,7 @@ Module Modelo308
         Dim rpRemotePost As RemotePost
         Dim srFichero As IO.StreamReader
         Dim sContenidoFichero As String
-        Dim sNIF As String, sNIFRepre As String, sNombreRepre As String
+        Dim sNIF As String, sNIFDeclarante As String, sNombreDeclarante As String
         Dim iConfirm As Integer
 
         rpRemotePost = New RemotePost
@@ -93,16 +93,16 @@ Module Modelo308
 
 
         sNIF = ""
-        sNIFRepre = ""
-        sNombreRepre = ""
+        sNIFDeclarante = ""
+        sNombreDeclarante = ""
         Try
             srFichero = New System.IO.StreamReader(psFicheroParam, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
             ' The reads depend on line order: presenter NIF, declarant NIF, declarant name, then,
             ' for 2019 only, TIA, NRC and ING. Changing the order shifts every field.
             sNIF = srFichero.ReadLine()         'NIF Presentador
-            sNIFRepre = srFichero.ReadLine()       'NIF Declarante
-            sNombreRepre = srFichero.ReadLine()
+            sNIFDeclarante = srFichero.ReadLine()       'NIF Declarante
+            sNombreDeclarante = srFichero.ReadLine()
 
             ' 2019 posts the full field set. 2020 onward posts signer, signature type, language
             ' and file only. Years before 2019 add nothing.
@@ -115,7 +115,7 @@ Module Modelo308
 
                     rpRemotePost.AddParamEncoded("TIA", srFichero.ReadLine())
 
-                    rpRemotePost.AddParamEncoded("NDC", sNIFRepre)
+                    rpRemotePost.AddParamEncoded("NDC", sNIFDeclarante)
                     rpRemotePost.AddParamEncoded("NRC", srFichero.ReadLine())
                     rpRemotePost.AddParamEncoded("ING", srFichero.ReadLine())
                     rpRemotePost.AddParamEncoded("NRR", "")
@@ -172,8 +172,8 @@ Module Modelo308
                 .Modelo = "308"
                 .Preproduccion = (psServidores = "TEST")
                 .PresentadorNIF = sNIF
-                .DeclaranteNIF = sNIFRepre
-                .DeclaranteNombre = sNombreRepre
+                .DeclaranteNIF = sNIFDeclarante
+                .DeclaranteNombre = sNombreDeclarante
                 iConfirm = .ShowDialog
             End With
         End If

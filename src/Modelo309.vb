@@ -69,7 +69,7 @@ Module Modelo309
         Dim rpRemotePost As RemotePost
         Dim srFichero As IO.StreamReader
         Dim sContenidoFichero As String
-        Dim sNIF As String, sNIFRepre As String, sNombreRepre As String
+        Dim sNIF As String, sNIFDeclarante As String, sNombreDeclarante As String
         Dim iConfirm As Integer
 
         rpRemotePost = New RemotePost
@@ -94,16 +94,16 @@ Module Modelo309
 
 
         sNIF = ""
-        sNIFRepre = ""
-        sNombreRepre = ""
+        sNIFDeclarante = ""
+        sNombreDeclarante = ""
         Try
             srFichero = New System.IO.StreamReader(psFicheroParam, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
             ' These reads are positional: presenter NIF, declarant NIF, declarant name, then, for
             ' 2019 only, TIA, NRC and ING. Reordering them shifts every field.
             sNIF = srFichero.ReadLine()         'NIF Presentador
-            sNIFRepre = srFichero.ReadLine()       'NIF Declarante
-            sNombreRepre = srFichero.ReadLine()
+            sNIFDeclarante = srFichero.ReadLine()       'NIF Declarante
+            sNombreDeclarante = srFichero.ReadLine()
 
             ' 2019 posts the full field set. 2020 onward posts only the signer, signature type,
             ' language and file. Years before 2019 add no parameters.
@@ -116,7 +116,7 @@ Module Modelo309
 
                     rpRemotePost.AddParamEncoded("TIA", srFichero.ReadLine())
 
-                    rpRemotePost.AddParamEncoded("NDC", sNIFRepre)
+                    rpRemotePost.AddParamEncoded("NDC", sNIFDeclarante)
                     rpRemotePost.AddParamEncoded("NRC", srFichero.ReadLine())
                     rpRemotePost.AddParamEncoded("ING", srFichero.ReadLine())
                     rpRemotePost.AddParamEncoded("NRR", "")
@@ -173,8 +173,8 @@ Module Modelo309
                 .Modelo = "309"
                 .Preproduccion = (psServidores = "TEST")
                 .PresentadorNIF = sNIF
-                .DeclaranteNIF = sNIFRepre
-                .DeclaranteNombre = sNombreRepre
+                .DeclaranteNIF = sNIFDeclarante
+                .DeclaranteNombre = sNombreDeclarante
                 iConfirm = .ShowDialog
             End With
         End If

@@ -372,7 +372,7 @@ Module Modelo390
     ' PARSEO PRESENTACION -------------------------------------------------------------------------------------------------------------------
     Private Function ParsePresentacion(ByVal psHtmlToParse As String) As String
 
-        Dim poRes As String = ""
+        Dim sRes As String = ""
 
         Dim iPos As Integer
         Dim iPosFinal As Integer
@@ -392,7 +392,7 @@ Module Modelo390
             ArrayCampos.Add("REG")
             ArrayCampos.Add("JUS")
 
-            poRes = "OK$"
+            sRes = "OK$"
 
             For Each sCampo As String In ArrayCampos
 
@@ -401,7 +401,7 @@ Module Modelo390
                 iPos = psHtmlToParse.IndexOf("<" & sCampo & ">") + 5
                 sTemp = psHtmlToParse.Substring(iPos)
                 iPosFinal = sTemp.IndexOf("</" & sCampo & ">")
-                poRes &= sTemp.Substring(0, iPosFinal) & "|"
+                sRes &= sTemp.Substring(0, iPosFinal) & "|"
 
             Next
 
@@ -409,7 +409,7 @@ Module Modelo390
             'cuando la validación ha sido NOK
             'Para todas las posibles etiquetas <Enn></Enn>
 
-            poRes = "ERROR$"
+            sRes = "ERROR$"
 
             ' Error tags are read in order from E00 and stop at the first missing number, so at
             ' most 100 messages are read.
@@ -422,13 +422,13 @@ Module Modelo390
                 iPos = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 sTemp = psHtmlToParse.Substring(iPos)
                 iPosFinalNOK = sTemp.IndexOf("</E" & Format(i, "00") & ">")
-                poRes &= sTemp.Substring(0, iPosFinalNOK) & vbCrLf
+                sRes &= sTemp.Substring(0, iPosFinalNOK) & vbCrLf
 
             Next
 
         End If
 
-        Return poRes
+        Return sRes
 
     End Function
 

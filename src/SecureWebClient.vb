@@ -68,17 +68,17 @@ Public Class SecureWebClient
         Return oCert
     End Function
 
-    Public Function ObtenerCertificado(ByVal lsNIFCIF As String) As X509Certificate
+    Public Function ObtenerCertificado(ByVal psNIFCIF As String) As X509Certificate
         Dim store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
 
         Dim oCert As X509Certificate2 = New X509Certificate2()
         ' FindBySubjectName matches any subject containing the text. With validOnly False it
         ' also returns expired or untrusted certificates, so several matches are possible.
-        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, lsNIFCIF, False)
+        Dim collection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, psNIFCIF, False)
         ' No match ends the process with exit code -1.
         If (collection.Count = 0) Then
-            Funciones.EscribirLog("ERROR: No se ha encontrado ningún certificado válido para el NIF/CIF: " & lsNIFCIF)
+            Funciones.EscribirLog("ERROR: No se ha encontrado ningún certificado válido para el NIF/CIF: " & psNIFCIF)
             Environment.Exit(-1)
         End If
         Funciones.EscribirLog("Certificados encontrados: " & collection.Count)
@@ -88,7 +88,7 @@ Public Class SecureWebClient
         ' With several matches the user chooses one. Cancelling ends the process with exit
         ' code -2.
         If collection.Count > 1 Then
-            Dim sLeyenda = "Se encontraron varios certificados para el NIF " & lsNIFCIF & ". Seleccione el correspondiente a la persona física."
+            Dim sLeyenda = "Se encontraron varios certificados para el NIF " & psNIFCIF & ". Seleccione el correspondiente a la persona física."
             Dim coll As X509Certificate2Collection = X509Certificate2UI.SelectFromCollection(collection, "Seguridad de Windows", sLeyenda, X509SelectionFlag.SingleSelection)
             If (coll.Count > 0) Then
                 oCert = coll.Item(0)
