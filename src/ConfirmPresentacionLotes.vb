@@ -1,5 +1,3 @@
-Imports System.Security.Cryptography.X509Certificates
-
 Public Class ConfirmPresentacionLotes
 
     Private msPresentadorNIF As String
@@ -30,17 +28,13 @@ Public Class ConfirmPresentacionLotes
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
     End Sub
 
-    Private Function ObtenerNombreCertificado() As String
-        ' The same lookup as for filing: the first valid certificate for the NIF, or exit -2.
-        Return Funciones.ObtenerNombreCertificado(msPresentadorNIF)
-    End Function
-
     ''' <summary>
     ''' PresentadorNIF and Preproduccion must be set before the form is shown, because they are read
     ''' here.
     ''' </summary>
     Private Sub ConfirmPresentacionLotes_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        lblPresentador.Text = msPresentadorNIF & " - " & ObtenerNombreCertificado()
+        ' The same lookup as for filing: the first valid certificate for the NIF, or exit -2.
+        lblPresentador.Text = msPresentadorNIF & " - " & Funciones.ObtenerNombreCertificado(msPresentadorNIF)
         lblPreproduccion.Visible = mbPre
     End Sub
 End Class
